@@ -37,7 +37,6 @@ Partial Module Module1
     End Structure
 
     ' 6/1/17 - Add radian constant
-    Public Const agiRadians = 0.01745329250R
 
     ' 11/19/18
     'Now combine all data into one photometry, but keep initial photometry if true intgeration is enabled (ginPhotoType = 8 or ginPhotoType = 9)
