@@ -161,6 +161,77 @@ Partial Module Module1
 
     End Sub
 
+    ''' <summary>
+    ''' Builds a grid of points indexed (row, column) from 1. Corner 1 to corner 2 is the
+    ''' left-right side at PtSpcLr, corner 2 to corner 3 the top-bottom side at PtSpcTb, and point
+    ''' (1,1) is corner 1. GridOrient is the plan orientation of the first side and GridTilt the
+    ''' angle of the second side up from level, as CONTOUR places a grid.
+    ''' </summary>
+    Public Sub gsbCalcGrid(ByRef PtSpcLr As Single, ByRef PtSpcTb As Single, ByRef MtrType As Short, ByRef MtrVal1 As Double, ByRef MtrVal2 As Double, ByRef MtrVal3 As Double, ByRef GridX1 As Double, ByRef GridY1 As Double, ByRef GridZ1 As Double, ByRef GridX2 As Double, ByRef GridY2 As Double, ByRef GridZ2 As Double, ByRef GridX3 As Double, ByRef GridY3 As Double, ByRef GridZ3 As Double, ByRef NoPtsTb As Integer, ByRef NoPtsLr As Integer, ByRef PtX(,) As Double, ByRef PtY(,) As Double, ByRef PtZ(,) As Double, ByRef MtrOrient(,) As Single, ByRef MtrTilt(,) As Single, ByRef GridOrient As Single, ByRef GridTilt As Single)
+
+        Dim UX, UY, UZ, VX, VY, VZ, LenLr, LenTb, NX, NY, NZ As Double
+        Dim NormOrient, NormTilt, Rad, NormLen As Single
+        Dim Row, Col As Integer
+
+        'unit vectors along both sides
+        UX = GridX2 - GridX1 : UY = GridY2 - GridY1 : UZ = GridZ2 - GridZ1
+        VX = GridX3 - GridX2 : VY = GridY3 - GridY2 : VZ = GridZ3 - GridZ2
+        LenLr = System.Math.Sqrt(UX * UX + UY * UY + UZ * UZ)
+        LenTb = System.Math.Sqrt(VX * VX + VY * VY + VZ * VZ)
+        If LenLr > 0 Then UX = UX / LenLr : UY = UY / LenLr : UZ = UZ / LenLr
+        If LenTb > 0 Then VX = VX / LenTb : VY = VY / LenTb : VZ = VZ / LenTb
+
+        ' Points that fit along each side; the small adder keeps a whole number of spacings whole.
+        NoPtsLr = Int(LenLr / PtSpcLr + 0.001) + 1
+        NoPtsTb = Int(LenTb / PtSpcTb + 0.001) + 1
+
+        GridOrient = System.Math.Atan2(UY, UX) * agiDegrees
+        If GridOrient < 0 Then GridOrient = GridOrient + 360
+        GridTilt = System.Math.Atan2(VZ, VX * System.Math.Cos((GridOrient + 90) * agiRadians) + VY * System.Math.Sin((GridOrient + 90) * agiRadians)) * agiDegrees
+
+        'the meter that faces the side u x v points to receives light travelling along -(u x v)
+        NX = -(UY * VZ - UZ * VY)
+        NY = -(UZ * VX - UX * VZ)
+        NZ = -(UX * VY - UY * VX)
+        Call gsbCalcOrientTilt(0, 0, 0, NX, NY, NZ, NormOrient, Rad, NormTilt, NormLen)
+
+        ReDim PtX(NoPtsTb, NoPtsLr), PtY(NoPtsTb, NoPtsLr), PtZ(NoPtsTb, NoPtsLr)
+        ReDim MtrOrient(NoPtsTb, NoPtsLr), MtrTilt(NoPtsTb, NoPtsLr)
+        For Row = 1 To NoPtsTb
+            For Col = 1 To NoPtsLr
+                PtX(Row, Col) = GridX1 + (Col - 1) * PtSpcLr * UX + (Row - 1) * PtSpcTb * VX
+                PtY(Row, Col) = GridY1 + (Col - 1) * PtSpcLr * UY + (Row - 1) * PtSpcTb * VY
+                PtZ(Row, Col) = GridZ1 + (Col - 1) * PtSpcLr * UZ + (Row - 1) * PtSpcTb * VZ
+                Select Case MtrType
+                    Case agiMeterNormal
+                        MtrOrient(Row, Col) = NormOrient
+                        MtrTilt(Row, Col) = NormTilt
+                    Case agiMeterFixed
+                        MtrOrient(Row, Col) = MtrVal1
+                        MtrTilt(Row, Col) = MtrVal2
+                    Case agiMeterVariable
+                        Call gsbTVangles(MtrVal1, MtrVal2, MtrVal3, PtX(Row, Col), PtY(Row, Col), PtZ(Row, Col), MtrOrient(Row, Col), MtrTilt(Row, Col))
+                    Case agiMeterVerticalAlong
+                        MtrOrient(Row, Col) = GridOrient - 180
+                        MtrTilt(Row, Col) = 90
+                    Case agiMeterVerticalOpposite
+                        MtrOrient(Row, Col) = GridOrient
+                        MtrTilt(Row, Col) = 90
+                End Select
+            Next Col
+        Next Row
+
+    End Sub
+
+    ''' <summary>
+    ''' Orientation and tilt of the vector from the camera to the point, as gsbCalcOrientTilt gives
+    ''' them. A meter at the point with these angles faces the camera.
+    ''' </summary>
+    Public Sub gsbTVangles(ByRef CamX As Double, ByRef CamY As Double, ByRef CamZ As Double, ByRef PtX As Double, ByRef PtY As Double, ByRef PtZ As Double, ByRef MtrOrient As Single, ByRef MtrTilt As Single)
+        Dim Rad, VecLen As Single
+        Call gsbCalcOrientTilt(CamX, CamY, CamZ, PtX, PtY, PtZ, MtrOrient, Rad, MtrTilt, VecLen)
+    End Sub
+
     Public Sub gsbCalcPtsOnLine(ByRef LineX() As Double, ByRef LineY() As Double, ByRef LineZ() As Double, ByRef PtSpc As Single, ByRef MtrType As Short, ByRef MtrVal1 As Double, ByRef MtrVal2 As Double, ByRef MtrVal3 As Double, ByRef NoPts As Integer, ByRef PtX() As Double, ByRef PtY() As Double, ByRef PtZ() As Double, ByRef MtrOrient() As Single, ByRef MtrTilt() As Single)
 
         'calculate points on a line given separation, material orientation and tilt
@@ -623,6 +694,80 @@ Partial Module Module1
         End If
 
     End Function
+
+    'r-table loaded by gsbRValue: r x 10000 indexed (tan gamma, beta)
+    Public ginRTableNumBeta As Short
+    Public ginRTableNumTanG As Short
+    Public gsnRTableBeta() As Single
+    Public gsnRTableTanG() As Single
+    Public gdbRTable(,) As Double
+
+    ''' <summary>
+    ''' status agiRTableLoad reads the .rtb file RTypeFilename: a description line, Q0 and the
+    ''' allowed Q range, the beta count and angles, the tan gamma count and values, then r x 10000
+    ''' one tan gamma row at a time. A QValAct above 0, clamped to the allowed range, scales r by
+    ''' QValAct / Q0. status agiRTableValue returns r x 10000 interpolated in beta and tan gamma, 0
+    ''' outside the table's tan gamma range or with no table. status comes back 0 when it worked.
+    ''' </summary>
+    Public Sub gsbRValue(ByRef status As Short, ByRef BetaAngle As Single, ByRef TanGammaAngle As Single, ByRef RValue As Double, Optional ByRef RTypeFilename As String = "", Optional ByRef QValAct As Single = 0)
+        Dim FileNum, B, T As Short
+        Dim Q0, QMin, QMax, Beta As Single
+        Dim R1, R2 As Double
+
+        If status = agiRTableLoad Then
+            ginRTableNumTanG = 0
+            FileNum = FreeFile()
+            Try
+                FileOpen(FileNum, RTypeFilename, OpenMode.Input)
+                LineInput(FileNum)
+                Input(FileNum, Q0)
+                Input(FileNum, QMin)
+                Input(FileNum, QMax)
+                Input(FileNum, ginRTableNumBeta)
+                ReDim gsnRTableBeta(ginRTableNumBeta)
+                For B = 1 To ginRTableNumBeta
+                    Input(FileNum, gsnRTableBeta(B))
+                Next B
+                Input(FileNum, T)
+                ReDim gsnRTableTanG(T), gdbRTable(T, ginRTableNumBeta)
+                For T = 1 To UBound(gsnRTableTanG)
+                    Input(FileNum, gsnRTableTanG(T))
+                Next T
+                For T = 1 To UBound(gsnRTableTanG)
+                    For B = 1 To ginRTableNumBeta
+                        Input(FileNum, gdbRTable(T, B))
+                        If QValAct > 0 Then gdbRTable(T, B) = gdbRTable(T, B) * System.Math.Min(System.Math.Max(QValAct, QMin), QMax) / Q0
+                    Next B
+                Next T
+                ginRTableNumTanG = UBound(gsnRTableTanG)
+                status = 0
+            Catch ex As Exception
+                ginRTableNumTanG = 0
+                status = 1
+            Finally
+                FileClose(FileNum)
+            End Try
+            Exit Sub
+        End If
+
+        RValue = 0
+        status = 0
+        If ginRTableNumTanG = 0 Then Exit Sub
+        If TanGammaAngle < gsnRTableTanG(1) Or TanGammaAngle > gsnRTableTanG(ginRTableNumTanG) Then Exit Sub
+        Beta = System.Math.Min(System.Math.Max(BetaAngle, gsnRTableBeta(1)), gsnRTableBeta(ginRTableNumBeta))
+        'lower neighbours in both directions, kept one short of the last entry
+        T = 1
+        Do While T < ginRTableNumTanG - 1 And gsnRTableTanG(T + 1) <= TanGammaAngle
+            T += 1
+        Loop
+        B = 1
+        Do While B < ginRTableNumBeta - 1 And gsnRTableBeta(B + 1) <= Beta
+            B += 1
+        Loop
+        gsbInterpolateOverloadDS(gdbRTable(T, B), gsnRTableBeta(B), gdbRTable(T, B + 1), gsnRTableBeta(B + 1), R1, Beta)
+        gsbInterpolateOverloadDS(gdbRTable(T + 1, B), gsnRTableBeta(B), gdbRTable(T + 1, B + 1), gsnRTableBeta(B + 1), R2, Beta)
+        gsbInterpolateOverloadDS(R1, gsnRTableTanG(T), R2, gsnRTableTanG(T + 1), RValue, TanGammaAngle)
+    End Sub
 
     Public Function gfnAngleBetween(ByRef ObsX As Double, ByRef ObsY As Double, ByRef ObsZ As Double, ByRef PtX As Double, ByRef PtY As Double, ByRef PtZ As Double, ByRef LumX As Double, ByRef LumY As Double, ByRef LumZ As Double) As Double
 

@@ -379,6 +379,141 @@ Partial Module Module1
     End Sub
 
     ''' <summary>
+    ''' Sets the units, the distance limit and the cut-off factor for the point routines. Feet
+    ''' coordinates give footcandles and metres give lux, so gsnUnitsFactor converts to the wanted
+    ''' unit.
+    ''' </summary>
+    Public Sub gsbInitPTxPt(ByRef DisplayUnits As Short, ByRef NumericUnits As Short, ByRef LimitVal As Single)
+        ginDisplayUnits = DisplayUnits
+        ginNumericUnits = NumericUnits
+        gsnLimitVal = LimitVal
+        If DisplayUnits = agiFeet Or DisplayUnits = agiFeetInches Then
+            If NumericUnits = agiLux Then gsnUnitsFactor = 10.76 Else gsnUnitsFactor = 1
+        Else
+            If NumericUnits = agiFc Then gsnUnitsFactor = 1 / 10.76 Else gsnUnitsFactor = 1
+        End If
+        gsnCurMtrOrient = -999
+        gsnCurMtrTilt = -999
+        gdbLumLimitFactor = gdbLumMaxCd * gsnLuminaireFactor * gsnTiltFactor * gsnUnitsFactor
+    End Sub
+
+    ''' <summary>
+    ''' Places the luminaire and builds its photometric axes in global coordinates: Xp is C0, Yp is
+    ''' C90 and Zp is up, so -Zp is nadir. The axes are turned by Rz(Orient)·R(Tilt)·Rx(Roll)·
+    ''' Rz(Spin), where Tilt tips the nadir toward the Orient azimuth.
+    ''' </summary>
+    Public Sub gsbLuminaireLocation(ByRef LumX As Double, ByRef LumY As Double, ByRef LumZ As Double, ByRef Orient As Single, ByRef Tilt As Single, ByRef Roll As Single, ByRef Spin As Single, ByRef TiltFactor As Single)
+        Dim Axis(3, 3) As Double
+        Dim I, J As Short
+        Dim X, Y, Z, T As Double
+        Dim CosS, SinS, CosR, SinR, CosT, SinT, CosO, SinO As Double
+
+        gdbLumX = LumX
+        gdbLumY = LumY
+        gdbLumZ = LumZ
+        gsnTiltFactor = TiltFactor
+        CosS = Cos(Spin * agiRadians) : SinS = Sin(Spin * agiRadians)
+        CosR = Cos(Roll * agiRadians) : SinR = Sin(Roll * agiRadians)
+        CosT = Cos(Tilt * agiRadians) : SinT = Sin(Tilt * agiRadians)
+        CosO = Cos(Orient * agiRadians) : SinO = Sin(Orient * agiRadians)
+        For I = 1 To 3
+            X = 0 : Y = 0 : Z = 0
+            If I = 1 Then X = 1 Else If I = 2 Then Y = 1 Else Z = 1
+            T = X * CosS - Y * SinS : Y = X * SinS + Y * CosS : X = T      'spin about own vertical
+            T = Y * CosR - Z * SinR : Z = Y * SinR + Z * CosR : Y = T      'roll about own X axis
+            T = X * CosT - Z * SinT : Z = X * SinT + Z * CosT : X = T      'tilt nadir toward +X
+            T = X * CosO - Y * SinO : Y = X * SinO + Y * CosO : X = T      'orient about global Z
+            Axis(I, 1) = X : Axis(I, 2) = Y : Axis(I, 3) = Z
+            ' agiRadians is truncated, so cos 90 is not exactly 0.
+            For J = 1 To 3
+                If Abs(Axis(I, J)) < 0.000000001 Then Axis(I, J) = 0
+            Next J
+        Next I
+        gdbXpXc = Axis(1, 1) : gdbXpYc = Axis(1, 2) : gdbXpZc = Axis(1, 3)
+        gdbYpXc = Axis(2, 1) : gdbYpYc = Axis(2, 2) : gdbYpZc = Axis(2, 3)
+        gdbZpXc = Axis(3, 1) : gdbZpYc = Axis(3, 2) : gdbZpZc = Axis(3, 3)
+        gsnCurMtrOrient = -999
+        gsnCurMtrTilt = -999
+        gdbLumLimitFactor = gdbLumMaxCd * gsnLuminaireFactor * gsnTiltFactor * gsnUnitsFactor
+    End Sub
+
+    ''' <summary>
+    ''' Returns I·cos/d² at the point, the plain sibling of gfnCalcPtxPtNoCosCorrection, with the
+    ''' same arguments and module state. CandelaValue is also an output and is zeroed on every
+    ''' early exit.
+    ''' </summary>
+    Public Function gfnCalcPtxPt(ByRef PtX As Double, _
+                                 ByRef PtY As Double, _
+                                 ByRef PtZ As Double, _
+                                 ByRef MtrOrient As Single, _
+                                 ByRef MtrTilt As Single, _
+                                 Optional ByRef CandelaValue As Double = 0, _
+                                 Optional ByRef CdValSet As Boolean = False, _
+                                 Optional ByRef NoRounding As Boolean = False) As Single
+        Dim PtntX, PtntY, PtntZ, MvrLngth As Double
+        Dim CosineICorrection, candelai, intenc As Double
+        Dim VcplanHz, VcplanVl, Zip As Double
+        Dim CalcPtnTilth, CalcPtnTiltv As Single
+
+        PtntX = PtX - gdbLumX
+        PtntY = PtY - gdbLumY
+        PtntZ = PtZ - gdbLumZ
+        MvrLngth = Sqrt((PtntX * PtntX) + (PtntY * PtntY) + (PtntZ * PtntZ))
+        If MvrLngth = 0# Then
+            CandelaValue = 0
+            Exit Function
+        End If
+
+        ' Meter direction as in gfnCalcPtxPtNoCosCorrection: (cos O·sin T, sin O·sin T, -cos T).
+        If (MtrOrient = -99.0#) And (MtrTilt = -99.0#) Then
+            CosineICorrection = 1
+        Else
+            If (MtrOrient <> gsnCurMtrOrient) Or (MtrTilt <> gsnCurMtrTilt) Then
+                gdbCurXVect = Sin((450 - MtrOrient) * agiRadians) * Sin(MtrTilt * agiRadians)
+                gdbCurYVect = Cos((450 - MtrOrient) * agiRadians) * Sin(MtrTilt * agiRadians)
+                gdbCurZVect = Cos(agiPI - MtrTilt * agiRadians)
+                gsnCurMtrOrient = MtrOrient
+                gsnCurMtrTilt = MtrTilt
+            End If
+            CosineICorrection = (gdbCurXVect * PtntX + gdbCurYVect * PtntY + gdbCurZVect * PtntZ) / MvrLngth
+            If CosineICorrection <= 0.0# Then
+                CandelaValue = 0
+                Exit Function
+            End If
+        End If
+
+        If ((gsnLimitVal > 0.0#) AndAlso ((MvrLngth * MvrLngth) > (((gdbLumLimitFactor * CosineICorrection) / gsnLimitVal)))) Then
+            CandelaValue = 0
+            Exit Function
+        End If
+
+        If CdValSet Then
+            candelai = CandelaValue
+            gsnLuminaireFactor = 1.0#
+            gsnTiltFactor = 1.0#
+        Else
+            ' Horizontal angle counter-clockwise from Xp toward Yp, vertical angle from nadir.
+            VcplanHz = PtntX * gdbXpXc + PtntY * gdbXpYc + PtntZ * gdbXpZc
+            VcplanVl = PtntX * gdbYpXc + PtntY * gdbYpYc + PtntZ * gdbYpZc
+            Zip = PtntX * gdbZpXc + PtntY * gdbZpYc + PtntZ * gdbZpZc
+            CalcPtnTilth = Atan2(VcplanVl, VcplanHz) * agiDegrees
+            If CalcPtnTilth < 0 Then CalcPtnTilth = CalcPtnTilth + 360
+            If CalcPtnTilth >= 360 Then CalcPtnTilth = CalcPtnTilth - 360
+            CalcPtnTiltv = Atan2(Sqrt(VcplanHz * VcplanHz + VcplanVl * VcplanVl), -Zip) * agiDegrees
+            candelai = gfnCandelaValue(CalcPtnTiltv, CalcPtnTilth)
+        End If
+
+        candelai = candelai * gsnLuminaireFactor * gsnTiltFactor * gsnUnitsFactor
+        CandelaValue = candelai
+        intenc = (candelai * CosineICorrection) / (MvrLngth * MvrLngth)
+        If NoRounding = True Then
+            gfnCalcPtxPt = intenc
+        Else
+            gfnCalcPtxPt = gfnRoundSysResCalcPts(intenc)
+        End If
+    End Function
+
+    ''' <summary>
     ''' Returns I/d² at the point as Single. It uses the module fields for the luminaire position,
     ''' local axes, table and factors. CandelaValue is also an output and is zeroed on every early
     ''' exit.

@@ -669,6 +669,77 @@ Partial Module Module1
 
     End Sub
 
+    ''' <summary>
+    ''' Loads a photometric web into module state and finds its maximum candela, written back
+    ''' through LumMaxCd and its angles. ConvertCB turns a type C web into type B and ConvertBC a
+    ''' type B web into type C; the converted web, counts and type are handed back.
+    ''' </summary>
+    Public Sub gsbPhotometricData(ByRef NumberLamps As Short, ByRef LumensPerLamp As Single, ByRef PhotoType As Short, ByRef NumberofVertAngles As Short, ByRef NumberofHorAngles As Short, ByRef VertAngles() As Single, ByRef HorAngles() As Single, ByRef Candela(,) As Double, ByRef LuminaireFactor As Single, ByRef TotalLumens As Single, ByRef LumUnitsType As Short, ByRef LumLength As Single, ByRef LumWidth As Single, ByRef LumHeight As Single, ByRef BallastFactor As Single, ByRef Watts As Single, ByRef LumMaxCd As Double, ByRef LumMaxCdVertAngle As Single, ByRef LumMaxCdhorAngle As Single, Optional ByRef ConvertBC As Boolean = False, Optional ByRef ConvertCB As Boolean = False)
+        Dim H, V As Short
+        Dim LatConvert, VertConvert As String
+
+        ginNumberLamps = NumberLamps
+        gsnLumensPerLamp = LumensPerLamp
+        ginPhotoType = PhotoType
+        ginNumberofVertAngles = NumberofVertAngles
+        ginNumberofHorAngles = NumberofHorAngles
+        gsnLuminaireFactor = LuminaireFactor
+        gsnTotalLumens = TotalLumens
+        ginLumUnitsType = LumUnitsType
+        gsnLumLength = LumLength
+        gsnLumWidth = LumWidth
+        gsnLumHeight = LumHeight
+        gsnBallastFactor = BallastFactor
+        gsnWatts = Watts
+        ReDim gsnVertAngles(NumberofVertAngles), gsnHorAngles(NumberofHorAngles)
+        ReDim gdbCandela(NumberofHorAngles, NumberofVertAngles)
+        For V = 1 To NumberofVertAngles
+            gsnVertAngles(V) = VertAngles(V)
+        Next V
+        For H = 1 To NumberofHorAngles
+            gsnHorAngles(H) = HorAngles(H)
+            For V = 1 To NumberofVertAngles
+                gdbCandela(H, V) = Candela(H, V)
+            Next V
+        Next H
+
+        ' gsbConvertPhotoFile empties its strings, moves the luminaire and sets the factors to 1.
+        If ConvertCB Or ConvertBC Then
+            If ConvertCB Then
+                LatConvert = agiConvertCBFull
+                VertConvert = agiConvertCBFull
+                gsbConvertPhotoFile(LatConvert, VertConvert, agiConvertCB)
+            Else
+                LatConvert = "0, 360, 5"
+                VertConvert = "0, 180, 5"
+                gsbConvertPhotoFile(LatConvert, VertConvert, agiConvertBC)
+            End If
+            gsnLuminaireFactor = LuminaireFactor
+            PhotoType = ginPhotoType
+            NumberofVertAngles = ginNumberofVertAngles
+            NumberofHorAngles = ginNumberofHorAngles
+            VertAngles = gsnVertAngles.Clone()
+            HorAngles = gsnHorAngles.Clone()
+            Candela = gdbCandela.Clone()
+        End If
+
+        ' A larger value replaces the maximum; an equal one only at a larger vertical angle.
+        gdbLumMaxCd = -1
+        For H = 1 To ginNumberofHorAngles
+            For V = 1 To ginNumberofVertAngles
+                If gdbCandela(H, V) > gdbLumMaxCd Or (gdbCandela(H, V) = gdbLumMaxCd And gsnVertAngles(V) > gsnMaxCdVertAngle) Then
+                    gdbLumMaxCd = gdbCandela(H, V)
+                    gsnMaxCdVertAngle = gsnVertAngles(V)
+                    gsnMaxCdHorAngle = gsnHorAngles(H)
+                End If
+            Next V
+        Next H
+        LumMaxCd = gdbLumMaxCd
+        LumMaxCdVertAngle = gsnMaxCdVertAngle
+        LumMaxCdhorAngle = gsnMaxCdHorAngle
+        gdbLumLimitFactor = gdbLumMaxCd * gsnLuminaireFactor * gsnTiltFactor * gsnUnitsFactor
+    End Sub
+
     'Takes the current values for LatConvert and VertConvert and creates a new
     'photometric file.
     Public Sub gsbConvertPhotoFile(ByRef LatConvert As String, ByRef VertConvert As String, Optional ByRef ConvertType As Short = 0, Optional ByRef LumOrientAdder As Single = 0, Optional ByRef LumTiltAdder As Single = 0, Optional ByRef LumRollAdder As Single = 0, Optional ByRef LumSpinAdder As Single = 0)
