@@ -633,6 +633,170 @@ ErrorHandler:
     End Function
 
     ''' <summary>
+    ''' Reads one CIBSE TM14 file into the ByRef outputs, with the same contract as InputPhotoFile
+    ''' and InputPhotoFileEulumdat: True on success, False with "|n" codes in RtnErrMsg otherwise.
+    ''' </summary>
+    Public Function InputPhotoFileTM14(ByRef FileName As String, _
+                                       ByRef Keywords() As String, _
+                                       ByRef TiltInclude As Boolean, _
+                                       ByRef LampGeo As Short, _
+                                       ByRef TiltAngles() As Single, _
+                                       ByRef TiltFactors() As Single, _
+                                       ByRef NumberLamps As Short, _
+                                       ByRef LumensPerLamp As Single, _
+                                       ByRef Multiplier As Single, _
+                                       ByRef PhotoType As Short, _
+                                       ByRef UnitsType As Short, _
+                                       ByRef LumWidth As Single, _
+                                       ByRef LumLength As Single, _
+                                       ByRef LumHeight As Single, _
+                                       ByRef BallastFactor As Single, _
+                                       ByRef Watts As Single, _
+                                       ByRef VertAngles() As Single, _
+                                       ByRef HorAngles() As Single, _
+                                       ByRef Candela(,) As Double, _
+                                       ByRef MaxCD As Double, _
+                                       ByRef MaxCdVertAngle As Single, _
+                                       ByRef MaxCdHorAngle As Single, _
+                                       ByRef RtnErrMsg As String) As Boolean
+
+        ' Fields read, in this order (CIBSE TM14 standard file format, 1988); text fields take a
+        ' line each, numbers are separated by commas or line ends:
+        '  1 to 5  test reference, manufacturer, luminaire reference, luminaire description and
+        '          lamp description: Keywords [TEST], [MANUFAC], [LUMCAT], [LUMINAIRE], [LAMP]
+        '  6       number of lamps, lamp flux in lm (per luminaire when the lamp count is
+        '          negative), input watts, ballast factor (0 means 1)
+        '  7       luminaire length, width and height in mm
+        '  8       intensity units: 1 = cd per 1000 lm, 2 = cd
+        '  9       symmetry: 0 none (C planes to 360), 1 rotational (C0 only), 2 about C0-C180
+        '          (C0 to C180), 3 quadrant (C0 to C90)
+        ' 10       number of C planes, number of gamma angles
+        ' 11       C angles, then gamma angles, each ascending
+        ' 12       intensities, the gamma angles of the first C plane first
+        Dim inFile, NumC, NumG, C1, L1, IntensityUnits, Symmetry As Short
+        Dim Keys() As String = {"[TEST] ", "[MANUFAC] ", "[LUMCAT] ", "[LUMINAIRE] ", "[LAMP] "}
+        Dim FluxFactor, MaxCdLumOutput, Factor As Single
+        Dim InclCdlGT0, Dummy As Boolean
+        Dim i1 As Double
+
+        RtnErrMsg = ""
+        Try
+            inFile = FreeFile()
+            FileOpen(inFile, FileName, OpenMode.Input)
+            ReDim Keywords(5)
+            For C1 = 1 To 5
+                Keywords(C1) = Keys(C1 - 1) & LineInput(inFile)
+            Next C1
+            Input(inFile, NumberLamps)
+            Input(inFile, LumensPerLamp)
+            Input(inFile, Watts)
+            Input(inFile, BallastFactor)
+            If BallastFactor = 0 Then BallastFactor = 1
+            Input(inFile, LumLength)
+            Input(inFile, LumWidth)
+            Input(inFile, LumHeight)
+            LumLength = LumLength / 1000
+            LumWidth = LumWidth / 1000
+            LumHeight = LumHeight / 1000
+            Input(inFile, IntensityUnits)
+            Input(inFile, Symmetry)
+            Input(inFile, NumC)
+            Input(inFile, NumG)
+            If NumberLamps = 0 Then RtnErrMsg = RtnErrMsg & agiPhotoErr3
+            If LumensPerLamp <= 0 Then RtnErrMsg = RtnErrMsg & agiPhotoErr4
+            If IntensityUnits < 1 Or IntensityUnits > 2 Or Symmetry < 0 Or Symmetry > 3 Or NumC < 1 Or NumG < 1 Then RtnErrMsg = RtnErrMsg & agiPhotoErr6
+            If RtnErrMsg <> "" Then GoTo ErrorHandler
+
+            ReDim HorAngles(NumC), VertAngles(NumG), Candela(NumC, NumG)
+            For C1 = 1 To NumC
+                If EOF(inFile) Then
+                    RtnErrMsg = RtnErrMsg & agiPhotoErr14
+                    GoTo ErrorHandler
+                End If
+                Input(inFile, HorAngles(C1))
+                If C1 > 1 AndAlso HorAngles(C1) <= HorAngles(C1 - 1) Then RtnErrMsg = RtnErrMsg & agiPhotoErr15
+            Next C1
+            For L1 = 1 To NumG
+                If EOF(inFile) Then
+                    RtnErrMsg = RtnErrMsg & agiPhotoErr8
+                    GoTo ErrorHandler
+                End If
+                Input(inFile, VertAngles(L1))
+                If L1 > 1 AndAlso VertAngles(L1) <= VertAngles(L1 - 1) Then RtnErrMsg = RtnErrMsg & agiPhotoErr9
+            Next L1
+
+            ' Intensities per 1000 lm are scaled by the flux in kilolumens, as for EULUMDAT.
+            FluxFactor = 1
+            If NumberLamps > 0 Then
+                If IntensityUnits = 1 Then FluxFactor = LumensPerLamp * NumberLamps / 1000
+            Else
+                If IntensityUnits = 1 Then FluxFactor = LumensPerLamp / 1000
+                NumberLamps = Math.Abs(NumberLamps)
+                LumensPerLamp = -1
+            End If
+            For C1 = 1 To NumC
+                For L1 = 1 To NumG
+                    If EOF(inFile) Then
+                        RtnErrMsg = RtnErrMsg & agiPhotoErr20
+                        GoTo ErrorHandler
+                    End If
+                    Input(inFile, i1)
+                    If i1 < 0 Then
+                        RtnErrMsg = RtnErrMsg & agiPhotoErr21
+                        GoTo ErrorHandler
+                    End If
+                    If i1 > 0 Then InclCdlGT0 = True
+                    Candela(C1, L1) = i1 * FluxFactor
+                Next L1
+            Next C1
+            If InclCdlGT0 = False Then RtnErrMsg = RtnErrMsg & agiPhotoErr32
+
+ErrorHandler:
+            FileClose(inFile)
+            If RtnErrMsg <> "" Then
+                InputPhotoFileTM14 = False
+                Exit Function
+            End If
+
+            ' A full table that stops short of 360 gets a 360 plane equal to C0.
+            If Symmetry = 0 And HorAngles(NumC) <> 360 Then
+                Dim ReadCandela(,) As Double = Candela
+                NumC = NumC + 1
+                ReDim Preserve HorAngles(NumC)
+                ReDim Candela(NumC, NumG)
+                HorAngles(NumC) = 360
+                For C1 = 1 To NumC
+                    For L1 = 1 To NumG
+                        Candela(C1, L1) = ReadCandela(If(C1 = NumC, 1, C1), L1)
+                    Next L1
+                Next C1
+            End If
+
+            Multiplier = 1
+            PhotoType = 1
+            UnitsType = 2
+            TiltInclude = False
+            MaxCD = 0
+            Factor = 1
+            Call Module1.gsbPhotometricData(NumberLamps, LumensPerLamp, PhotoType, NumG, NumC, VertAngles, HorAngles, Candela, Factor, MaxCdLumOutput, UnitsType, _
+                LumLength, LumWidth, LumHeight, BallastFactor, Watts, MaxCD, MaxCdVertAngle, MaxCdHorAngle, Dummy, Dummy)
+            If LumensPerLamp = -1 Then
+                MaxCdLumOutput = CalcLuminaireLumens()
+            Else
+                MaxCdLumOutput = LumensPerLamp * NumberLamps
+            End If
+            Call Module1.gsbPhotometricData(NumberLamps, LumensPerLamp, PhotoType, NumG, NumC, VertAngles, HorAngles, Candela, Factor, MaxCdLumOutput, UnitsType, _
+                LumLength, LumWidth, LumHeight, BallastFactor, Watts, MaxCD, MaxCdVertAngle, MaxCdHorAngle, Dummy, Dummy)
+            InputPhotoFileTM14 = True
+
+        Catch ex As Exception
+            InputPhotoFileTM14 = False
+            RtnErrMsg = RtnErrMsg & agiPhotoErr23
+            FileClose(inFile)
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Appends the grid lines and labels for a Cartesian candela plot to the passed arrays. X spans
     ''' -90 to 90 degrees across PlotSize, and Y runs from 0 to PlotSize.
     ''' </summary>
