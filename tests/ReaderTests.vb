@@ -1,0 +1,29 @@
+Imports Xunit
+Imports QuavoTia
+
+''' <summary>
+''' The TM14 and EULUMDAT readers through InputPhotoFileUniversal, and writing a web out.
+''' </summary>
+Public Class ReaderTests
+
+    <Fact>
+    Public Sub TM14FileIsReadAndScaledByItsFlux()
+        Dim u As New utilities()
+        Dim w = Web.Read(u, "web.cib")
+        Assert.True(w.Ok, w.Err)
+        Assert.Equal({0F, 0F, 90F, 180F}, w.HorAngles)
+        Assert.Equal({0F, 0F, 45F, 90F}, w.VertAngles)
+        ' Intensities per 1000 lm times 2 klm: 500 becomes 1000 cd, 300 on C90 at 45 becomes 600.
+        Assert.Equal(1000, w.Candela(1, 1))
+        Assert.Equal(600, w.Candela(2, 2))
+        Assert.Equal("[LUMINAIRE] Test luminaire", w.Keywords(4))
+        Assert.Equal(2S, w.UnitsType)
+        u.InitPTxPT(2, 1, 0)
+        u.LuminaireLocation(0, 0, 10, 0, 0, 0, 0, 1)
+        Assert.Equal(10.0F, u.CalcPtxPt(0, 0, 0, 0, 0), 3)
+
+        w = Web.Read(u, "cut.cib")
+        Assert.False(w.Ok)
+        Assert.Equal("|20", w.Err)
+    End Sub
+End Class
