@@ -276,6 +276,8 @@ Partial Module Module1
 		' find V field angle
 		InBoundStart = False
 		InBoundEnd = False
+		BeamAngleStart = 0
+		BeamAngleEnd = 0
 
 		VprimeStop = ginNumberofVertAngles - 1
 		For VprimeStart = 1 To VprimeStop
@@ -317,6 +319,8 @@ Partial Module Module1
 		' find H field angle
 		InBoundStart = False
 		InBoundEnd = False
+		BeamAngleStart = 0
+		BeamAngleEnd = 0
 
 		HprimeStop = ginNumberofHorAngles - 1
 		For HprimeStart = 1 To HprimeStop
@@ -367,6 +371,8 @@ Partial Module Module1
 		HalfMaxCd = MaxCd * 0.5
 		InBoundStart = False
 		InBoundEnd = False
+		BeamAngleStart = 0
+		BeamAngleEnd = 0
 
 		VprimeStop = ginNumberofVertAngles - 1
 		For VprimeStart = 1 To VprimeStop
@@ -406,6 +412,8 @@ Partial Module Module1
 		' find H beam angle
 		InBoundStart = False
 		InBoundEnd = False
+		BeamAngleStart = 0
+		BeamAngleEnd = 0
 
 		HprimeStop = ginNumberofHorAngles - 1
 		For HprimeStart = 1 To HprimeStop
@@ -914,7 +922,7 @@ Partial Module Module1
 		End If
 
 		'Calculations
-		SpecificLumIndex = -3.31 * Ln1 + 1.3 * System.Math.Sqrt(Ln2) - 0.08 * Ln2 + 1.29 * (System.Math.Log(FlashArea))
+		SpecificLumIndex = -3.31 * Ln1 + 1.3 * System.Math.Sqrt(Ln2 / 0.434295) - 0.08 * Ln2 + 1.29 * (System.Math.Log(FlashArea))
 		SpecificLumIndex = 13.84 + 0.434295 * SpecificLumIndex + ColorConst 'Note: Constant 0.434295 is 1 / natural log of 10
 		GlareMark = 0.97 * (System.Math.Log(LumAvg)) + 4.41 * System.Math.Log(gdbLumZ) - 1.46 * (System.Math.Log(NoPerKm))
 		GlareMark = SpecificLumIndex + 0.434295 * GlareMark

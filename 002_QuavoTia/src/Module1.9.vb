@@ -256,12 +256,12 @@ Partial Module Module1
 
                 If RadAngles(Loc) <= CutOffAngle(Surface) Then
 
-                    ' Only Z values of exactly 0 or 2 select a fixed aiming; any other Z passes
-                    ' -99 for both aiming angles.
+                    ' Points below (Z 0) and above (Z twice TestDistance) get a fixed aiming; the
+                    ' level points at TestDistance pass -99 for both aiming angles.
                     If sZp = 0 Then
                         VertUserAiming = 0
                         HorizUserAiming = 0
-                    ElseIf sZp = 2 Then
+                    ElseIf sZp = TestDistance * 2 Then
                         VertUserAiming = 0
                         HorizUserAiming = 180
                     Else

@@ -836,7 +836,7 @@ Partial Public Class utilities
 				' A zero area, such as the cylinder at angle 0 where Sin1 is 0, leaves the entry
 				' at 0 instead of dividing by it.
 				If lsnArea > 0 Then
-					LumData(lintAngle1, lintAngle2) = gfnCandelaValue(lsnAngle2, lsnAngle1) * 452 / lsnArea
+					LumData(lintAngle1, lintAngle2) = gfnCandelaValue((lsnAngle2), (lsnAngle1)) * 452 / lsnArea
 				End If
 				
 			Next 

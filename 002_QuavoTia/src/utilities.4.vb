@@ -177,9 +177,9 @@ Partial Public Class utilities
                                     PtX, _
                                     PtY, _
                                     PtZ, _
-                                    ZoneNx, _
-                                    ZoneNy, _
-                                    ZoneNz)
+                                    ZoneX + ZoneNx, _
+                                    ZoneY + ZoneNy, _
+                                    ZoneZ + ZoneNz)
 
         ' A diffuse surface of exitance M has luminance M / pi, and luminance times area times the
         ' cosine of the view angle gives intensity. 0.0174532925 converts degrees to radians. For
@@ -805,7 +805,7 @@ Partial Public Class utilities
                     nCheckDeg = HorVal * 0.0174532925
                     ChkHory2 = PtCd * (RingWidth / MaxCD)
 
-                    If ((ChkHorx1 >= 0.0 And ChkHorx1 <= 90.0) Or (ChkHorx1 > 270.0 And ChkHorx1 <= 360.0)) Then 'right side of the TC plot
+                    If ((PA(n) >= 0.0 And PA(n) <= 90.0) Or (PA(n) > 270.0 And PA(n) <= 360.0)) Then 'right side of the TC plot
                         ' Sine gives the sideways offset and cosine the offset along the vertical
                         ' axis. For example, vertical angle 30 at radius 100 is 50 across and 86.6
                         ' along the axis. Planes from 0 to 90 and above 270 go to the right, and
