@@ -18,7 +18,7 @@ Public Class Web
     ''' <summary>Reads data/Name through InputPhotoFileUniversal.</summary>
     Public Shared Function Read(u As QuavoTia.utilities, name As String) As Web
         Dim w As New Web
-        w.Ok = u.InputPhotoFileUniversal(Folder & name, w.Keywords, w.TiltInclude, w.LampGeo, w.TiltAngles, w.TiltFactors, w.Lamps, w.LumensPerLamp, w.Multiplier, w.PhotoType, w.UnitsType, w.Width, w.Length, w.Height, w.BallastFactor, w.Watts, w.VertAngles, w.HorAngles, w.Candela, w.MaxCd, w.MaxCdVert, w.MaxCdHor, w.Err)
+        w.Ok = u.InputPhotoFileUniversal(IO.Path.Combine(Folder, name), w.Keywords, w.TiltInclude, w.LampGeo, w.TiltAngles, w.TiltFactors, w.Lamps, w.LumensPerLamp, w.Multiplier, w.PhotoType, w.UnitsType, w.Width, w.Length, w.Height, w.BallastFactor, w.Watts, w.VertAngles, w.HorAngles, w.Candela, w.MaxCd, w.MaxCdVert, w.MaxCdHor, w.Err)
         Return w
     End Function
 

@@ -26,4 +26,36 @@ Public Class ReaderTests
         Assert.False(w.Ok)
         Assert.Equal("|20", w.Err)
     End Sub
+
+    <Fact>
+    Public Sub EulumdatFileScaledFromCandelaPerKilolumen()
+        Dim u As New utilities()
+        ' No symmetry: four planes read, a fifth at 360 copied from C0; 2000 lm makes 500 cd/klm 1000 cd.
+        Dim w = Web.Read(u, "asym.ldt")
+        Assert.True(w.Ok, w.Err)
+        Assert.Equal({0F, 0F, 90F, 180F, 270F, 360F}, w.HorAngles)
+        Assert.Equal(1000, w.Candela(1, 1))
+        Assert.Equal(400, w.Candela(3, 2))
+        Assert.Equal(800, w.Candela(5, 2))
+        Assert.Equal("[LUMINAIRE] Test luminaire", w.Keywords(6))
+        ' Rotational symmetry: one plane at 0.
+        w = Web.Read(u, "round.ldt")
+        Assert.True(w.Ok, w.Err)
+        Assert.Equal({0F, 0F}, w.HorAngles)
+        Assert.Equal({0.0, 1000, 800, 200}, {w.Candela(0, 0), w.Candela(1, 1), w.Candela(1, 2), w.Candela(1, 3)})
+    End Sub
+
+    <Fact>
+    Public Sub WrittenWebReadsBack()
+        Dim u As New utilities()
+        Assert.True(Web.Read(u, "asym.ldt").Ok)
+        Dim file = IO.Path.GetTempFileName() & ".ies", err As String = ""
+        Assert.True(u.DumpFormattedPhotoFile(file, err), err)
+        Dim back = Web.Read(u, file)
+        Dim w = Web.Read(New utilities(), "asym.ldt")
+        Assert.True(back.Ok, back.Err)
+        Assert.Equal(w.VertAngles, back.VertAngles)
+        Assert.Equal(w.HorAngles, back.HorAngles)
+        Assert.Equal(w.Candela, back.Candela)
+    End Sub
 End Class
