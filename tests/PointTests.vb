@@ -29,6 +29,10 @@ Public Class PointTests
         Assert.Equal(4.0F, u.CalcPtxPtNoCosCorrection(10, 0, 0, 0, 0), 3)
         u.InitPTxPT(0, 0, 0)
         Assert.True(u.CalcPtxPtHemiIllum(0, 0, 0, 0, 0) > 0)
+        ' Semi-cylindrical, the meter turned 30 degrees from the light's plane:
+        ' 800·(1 + cos 30)·cos²45·sin 45 / (π·10²) = 1.680.
+        u.InitPTxPT(0, 0, 0)
+        Assert.Equal(1.68F, u.CalcPtxPtSemiIllum(10, 0, 0, 30, 90), 3)
     End Sub
 
     <Fact>
