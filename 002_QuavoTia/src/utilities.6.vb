@@ -776,7 +776,6 @@ ErrorHandler:
             PhotoType = 1
             UnitsType = 2
             TiltInclude = False
-            MaxCD = 0
             Factor = 1
             Call Module1.gsbPhotometricData(NumberLamps, LumensPerLamp, PhotoType, NumG, NumC, VertAngles, HorAngles, Candela, Factor, MaxCdLumOutput, UnitsType, _
                 LumLength, LumWidth, LumHeight, BallastFactor, Watts, MaxCD, MaxCdVertAngle, MaxCdHorAngle, Dummy, Dummy)
