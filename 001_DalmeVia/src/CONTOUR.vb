@@ -264,8 +264,7 @@ Module CONTOUR
                 ' Cleared for each level, so every edge can be traced once per level.
                 ReDim ginGridCheck(ginNoPtsTb, ginNoPtsLr)
                 For lgLoopDepth = 1 To lgMaxLoops
-                    ' Each ring begins a new line and never joins the last point of the previous
-                    ' ring.
+                    ' Each ring, and each trace in it, begins a new line.
                     gblStartIsoLine = True
                     lgColCount = ginNoPtsLr + 1 - lgLoopDepth
                     lgRowCount = ginNoPtsTb + 1 - lgLoopDepth
@@ -368,6 +367,7 @@ Module CONTOUR
 
 
                 'Convert to workspace coordinates and write out the segment line
+                gblStartIsoLine = True
                 Call gsbCalcSegment(lgIndexLr, lgIndexTb, lgIndexLrNew, lgIndexTbNew)
 
                 lgIndexLr = lgIndexLrNew
