@@ -27,6 +27,22 @@ Public Class PlotTests
         For i = 1 To 4
             Assert.True(p.X2(i) >= 100 And p.X2(i + 4) <= 100)
         Next
+        ' Curves at 30 degrees on a 400 pixel plot, 1200 cd at radius 200: plane 0 (1200 cd) is
+        ' (400,200) and plane 90 (800 cd) is (200,333.3), and the first segment joins the two.
+        Dim Row = Function(cd As Double) New Double() {0, cd, 0}
+        Web.Load(u, 1, {0, 30, 90}, {0, 90, 180, 270, 360}, {Row(1200), Row(800), Row(600), Row(900), Row(1200)})
+        p = New Plot
+        u.PlotTypeC(400, 1, {0F, 30F}, {0, 7}, p.X1, p.Y1, p.X2, p.Y2, p.Color, False, 6, 0, {"", "30"}, 1200, p.Label, p.LabelX, p.LabelY, p.LabelColor, p.LabelFont)
+        Assert.Equal(1, p.Find(400, 200, 200, 333.33))
+        ' A quadrant web of 600 cd at 30 degrees draws four arcs, every point 100 pixels out.
+        Web.Load(u, 1, {0, 30, 90}, {0, 45, 90}, {Row(600), Row(600), Row(600)})
+        p = New Plot
+        u.PlotTypeC(400, 1, {0F, 30F}, {0, 7}, p.X1, p.Y1, p.X2, p.Y2, p.Color, False, 6, 0, {"", "30"}, 1200, p.Label, p.LabelX, p.LabelY, p.LabelColor, p.LabelFont)
+        Assert.Equal(8, UBound(p.X1))
+        For i = 1 To 8
+            Assert.Equal(100, Math.Sqrt((p.X1(i) - 200) ^ 2 + (p.Y1(i) - 200) ^ 2), 1)
+            Assert.Equal(100, Math.Sqrt((p.X2(i) - 200) ^ 2 + (p.Y2(i) - 200) ^ 2), 1)
+        Next
         ' Cartesian: -90..90 across 200 pixels from x -100, candela labels up the middle.
         p = New Plot
         u.PlotCartesian(200, 5, True, p.X1, p.Y1, p.X2, p.Y2, p.Color, True, 1000, 6, 0, p.Label, p.LabelX, p.LabelY, p.LabelColor, p.LabelFont)

@@ -890,14 +890,14 @@ Partial Public Class utilities
                     ' point.
                     For i = 0 To 360 Step 10
                         HorVal = CSng(i)
-                        ChkHorx1 = HorVal
+                        nCheckDeg = HorVal
                         PtCd = 0.0
                         ' In this branch the horizontal angle is passed first and the plot angle
                         ' second. The lines branch passes the plane first and the vertical angle
                         ' second, so keep each call's order when editing.
                         Call gsbGetCDValue(HorVal, C0Vert, PtCd)
 
-                        nCheckDeg = (ChkHorx1) * 0.0174532925
+                        nCheckDeg = nCheckDeg * 0.0174532925
                         ChkHory2 = PtCd * (RingWidth / MaxCD)
 
                         ' Here the horizontal angle is the polar angle. 0 lies along +x from the
@@ -942,11 +942,11 @@ Partial Public Class utilities
                         'Rotate the resultant line 90 degs to plot 2nd, 3rd and 4th quadrants (easier mechanic if all vertical angles are in the same quadrant
                         For i = 1 To ginNumberofHorAngles
                             HorVal = gsnHorAngles(i)
-                            ChkHorx1 = HorVal
+                            nCheckDeg = HorVal
                             PtCd = 0.0
 
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = (ChkHorx1) * 0.0174532925
+                            nCheckDeg = nCheckDeg * 0.0174532925
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -976,10 +976,10 @@ Partial Public Class utilities
                             ' Mirrors the quadrant across the vertical axis. For example,
                             ' horizontal angle 30 is drawn at 150 while still using the candela
                             ' value looked up for 30.
-                            ChkHorx1 = 180.0 - HorVal
+                            nCheckDeg = 180.0 - HorVal
                             PtCd = 0.0
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = (ChkHorx1) * 0.0174532925
+                            nCheckDeg = nCheckDeg * 0.0174532925
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -995,10 +995,10 @@ Partial Public Class utilities
                             HorVal = gsnHorAngles(i)
                             ' Reflects the quadrant through the origin. For example, 30 is drawn
                             ' at 210 with the candela value of 30.
-                            ChkHorx1 = HorVal + 180.0
+                            nCheckDeg = HorVal + 180.0
                             PtCd = 0.0
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = (ChkHorx1) * 0.0174532925
+                            nCheckDeg = nCheckDeg * 0.0174532925
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1014,10 +1014,10 @@ Partial Public Class utilities
                             HorVal = gsnHorAngles(i)
                             ' Mirrors the quadrant across the horizontal axis. For example, 30 is
                             ' drawn at 330.
-                            ChkHorx1 = 360.0 - HorVal
+                            nCheckDeg = 360.0 - HorVal
                             PtCd = 0.0
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = (ChkHorx1) * 0.0174532925
+                            nCheckDeg = nCheckDeg * 0.0174532925
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1036,10 +1036,10 @@ Partial Public Class utilities
                             'Rotate the resultant line 180 degs to plot 2nd, 3rd and 4th quadrants (easier mechanic if all vertical angles are in the same quadrant
                             For i = 1 To ginNumberofHorAngles
                                 HorVal = gsnHorAngles(i)
-                                ChkHorx1 = HorVal
+                                nCheckDeg = HorVal
                                 PtCd = 0.0
                                 Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                nCheckDeg = (ChkHorx1) * 0.0174532925
+                                nCheckDeg = nCheckDeg * 0.0174532925
                                 ChkHory2 = PtCd * (RingWidth / MaxCD)
                                 ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                 ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1068,10 +1068,10 @@ Partial Public Class utilities
                                 ' Mirrors the 0 to 180 data across the 0 to 180 line to draw the
                                 ' other half. For example, 30 is drawn at 330 with the candela
                                 ' value of 30.
-                                ChkHorx1 = 360.0 - HorVal
+                                nCheckDeg = 360.0 - HorVal
                                 PtCd = 0.0
                                 Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                nCheckDeg = (ChkHorx1) * 0.0174532925
+                                nCheckDeg = nCheckDeg * 0.0174532925
                                 ChkHory2 = PtCd * (RingWidth / MaxCD)
                                 ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                 ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1089,10 +1089,10 @@ Partial Public Class utilities
                                 'Rotate the resultant line 270 degs to plot 2nd, 3rd and 4th quadrants (easier mechanic if all vertical angles are in the same quadrant
                                 For i = 1 To ginNumberofHorAngles 'rotate the above line (starting at 70 deg) by 265 deg (270 deg)
                                     HorVal = gsnHorAngles(i)
-                                    ChkHorx1 = HorVal
+                                    nCheckDeg = HorVal
                                     PtCd = 0.0
                                     Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                    nCheckDeg = (ChkHorx1) * 0.0174532925
+                                    nCheckDeg = nCheckDeg * 0.0174532925
                                     ChkHory2 = PtCd * (RingWidth / MaxCD)
                                     ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                     ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1109,11 +1109,11 @@ Partial Public Class utilities
                                     ' above 360. For example, 30 gives 510 and then 150, 200 gives
                                     ' 340, and 180 gives 360, which has the same cosine and sine
                                     ' as 0.
-                                    ChkHorx1 = 540.0 - HorVal
-                                    If ChkHorx1 > 360.0 Then ChkHorx1 = ChkHorx1 - 360.0 'feature of 270 to 360 degrees fixtures
+                                    nCheckDeg = 540.0 - HorVal
+                                    If nCheckDeg > 360.0 Then nCheckDeg = nCheckDeg - 360.0 'feature of 270 to 360 degrees fixtures
                                     PtCd = 0.0
                                     Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                    nCheckDeg = (ChkHorx1) * 0.0174532925
+                                    nCheckDeg = nCheckDeg * 0.0174532925
                                     ChkHory2 = PtCd * (RingWidth / MaxCD)
                                     ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                     ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1143,10 +1143,10 @@ Partial Public Class utilities
                                 If nHorFactor = 360 Then
                                     For i = 1 To ginNumberofHorAngles 'change 10-12-2007
                                         HorVal = gsnHorAngles(i)
-                                        ChkHorx1 = HorVal
+                                        nCheckDeg = HorVal
                                         PtCd = 0.0
                                         Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                        nCheckDeg = (ChkHorx1) * 0.0174532925
+                                        nCheckDeg = nCheckDeg * 0.0174532925
                                         ChkHory2 = PtCd * (RingWidth / MaxCD)
                                         ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                         ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
