@@ -68,6 +68,8 @@ Public Class RoadTests
         Assert.Equal(0, u.CalcVL(0.18, 83, 1, 1, 0.1, 1, 60, 0.2))
         Assert.Equal(2 * vl1, u.CalcVL(0.18, 83, 1, 1, 0.1, 1.2, 60, 0.2), 4)
         Assert.True(vl1 > 0 And u.CalcVL(0.18, 83, 1, 1, 0.1, 0.9, 60, 0.2) < 0)
+        ' 0.18 m at 83.07 m subtends 7.449 minutes of arc, which puts VL at 0.890.
+        Assert.Equal(0.89, u.CalcVL(0.18, 83.07, 1, 1, 0.1, 1.2, 60, 0.2), 3)
         ' STV = -10·log10 of the mean of 10^(-VL/10): VL 10 and 20 give 12.6.
         Dim levels(1, 2) As Single
         levels(1, 1) = 10 : levels(1, 2) = -20

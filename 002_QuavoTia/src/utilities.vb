@@ -250,7 +250,7 @@ Partial Public Class utilities
         End If
         ' dblAngle must be positive: it is passed to Log and used as a divisor and a base of a
         ' power below.
-        dblAngle = Atan(TargetSize / DistToTarget * 180 / 3.14159) * 60
+        dblAngle = Atan(TargetSize / DistToTarget) * 180 / 3.14159 * 60
         ' The cases are tested in order, so 0.6 and above take the first set of constants. 0.00418
         ' and below take the second, and everything between takes the third.
         Select Case sumlum
