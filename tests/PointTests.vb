@@ -33,6 +33,9 @@ Public Class PointTests
         ' 800·(1 + cos 30)·cos²45·sin 45 / (π·10²) = 1.680.
         u.InitPTxPT(0, 0, 0)
         Assert.Equal(1.68F, u.CalcPtxPtSemiIllum(10, 0, 0, 30, 90), 3)
+        ' Facing the light straight on: 800·2·cos²45·sin 45 / (π·10²) = 1.801.
+        u.InitPTxPT(0, 0, 0)
+        Assert.Equal(1.801F, u.CalcPtxPtSemiIllum(10, 0, 0, 0, 90), 3)
     End Sub
 
     <Fact>

@@ -354,15 +354,13 @@ Partial Module Module1
     End Function
 
     ''' <summary>
-    ''' This is the arccosine in degrees, built from Atan; 0.5 gives -30 + 90 = 60. Inputs of
-    ''' exactly 1 or -1 exit before dividing by a zero root and return the default 0. Beyond ±1 the
-    ''' square root gives NaN.
+    ''' This is the arccosine in degrees, built from Atan; 0.5 gives -30 + 90 = 60. Inputs of 1 and
+    ''' above give 0, and -1 and below give 180, so rounding just past ±1 gives no NaN.
     ''' </summary>
     Public Function gfnACos(ByRef Val1 As Double) As Double
 
-        If System.Math.Abs(Val1) = 1 Then
-            Exit Function
-        End If
+        If Val1 >= 1 Then Exit Function
+        If Val1 <= -1 Then Return 180
 
         gfnACos = System.Math.Atan(-Val1 / System.Math.Sqrt(-Val1 * Val1 + 1)) * agiDegrees + 90
 
