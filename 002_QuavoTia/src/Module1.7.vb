@@ -234,7 +234,7 @@ Partial Module Module1
                             ' lines would cross. The function then returns False at once. Rtn
                             ' entries already written for earlier offsets and vertices stay in
                             ' place.
-                            If Math.Abs(SegAzimuth - SegAzimuth1) < 90 And (OffsetDist > RadiusSeg * ArcLengthaxab Or OffsetDist > RadiusSeg * ArcLengthbxbb) Then
+                            If Math.Abs(Math.IEEERemainder(SegAzimuth - SegAzimuth1, 360)) < 90 And (OffsetDist > RadiusSeg * ArcLengthaxab Or OffsetDist > RadiusSeg * ArcLengthbxbb) Then
                                 gfnCalcOffsetLine = False
                                 Exit Function
                             End If
@@ -338,7 +338,7 @@ Partial Module Module1
                             OffsetDist = DistFromVertex * I
                             ' Same crossing test as the closed case; returning False leaves the
                             ' offsets already written in the Rtn arrays.
-                            If Math.Abs(SegAzimuth - SegAzimuth1) < 90 And (OffsetDist > RadiusSeg * ArcLengthaxab Or OffsetDist > RadiusSeg * ArcLengthbxbb) Then
+                            If Math.Abs(Math.IEEERemainder(SegAzimuth - SegAzimuth1, 360)) < 90 And (OffsetDist > RadiusSeg * ArcLengthaxab Or OffsetDist > RadiusSeg * ArcLengthbxbb) Then
                                 gfnCalcOffsetLine = False
                                 Exit Function
                             End If

@@ -331,7 +331,7 @@ Partial Public Class utilities
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
                     Call gsbCalcOrientTilt(X2, Y2, z2, x3, Y3, z3, Y3Orient, X3Orient, Z3Orient, DistFromCpt3, False)
-                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Then
+                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Or Y3Orient <= BaselineOrient - 180 Then
                         Direction = 1
                     Else
                         Direction = 0
@@ -352,7 +352,7 @@ Partial Public Class utilities
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
                     Call gsbCalcOrientTilt(X2, Y2, z2, x3, Y3, z3, Y3Orient, X3Orient, Z3Orient, DistFromCpt3, False)
-                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Then
+                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Or Y3Orient <= BaselineOrient - 180 Then
                         Direction = 1
                     Else
                         Direction = 0
@@ -372,7 +372,7 @@ Partial Public Class utilities
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
                     Call gsbCalcOrientTilt(X2, Y2, z2, x3, Y3, z3, Y3Orient, X3Orient, Z3Orient, DistFromCpt3, False)
-                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Then
+                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Or Y3Orient <= BaselineOrient - 180 Then
                         Direction = 1
                     Else
                         Direction = 0
@@ -392,7 +392,7 @@ Partial Public Class utilities
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
                     Call gsbCalcOrientTilt(X2, Y2, z2, x3, Y3, z3, Y3Orient, X3Orient, Z3Orient, DistFromCpt3, False)
-                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Then
+                    If Y3Orient >= BaselineOrient And Y3Orient <= BaselineOrient + 180 Or Y3Orient <= BaselineOrient - 180 Then
                         Direction = 1
                     Else
                         Direction = 0
@@ -583,7 +583,7 @@ Partial Public Class utilities
                     actZ4 = z3
 
                 End If
-                If EndGrid = False And GridperpStart = False Then
+                If GridperpStart = False Then
                     'Call the tilt routine to get the double checked X2 tilt and orientation values
                     Call CalcOrientTilt(X1, Y1, Z1, x3, Y3, Z1, LY32Orient, Tilt32, LZTilt32, LZ32, False)
                     DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * 0.0174532925)
@@ -651,7 +651,7 @@ Partial Public Class utilities
                     actZ4 = z3
 
                 End If
-                If EndGrid = False And GridperpStart = False Then
+                If GridperpStart = False Then
                     'Call the tilt routine to get the double checked X2 tilt and orientation values
                     Call CalcOrientTilt(X1, Y1, Z1, x3, Y3, Z1, LY32Orient, Tilt32, LZTilt32, LZ32, False)
                     DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * 0.0174532925)
