@@ -49,9 +49,10 @@ Public Class ReaderTests
     Public Sub WrittenWebReadsBack()
         Dim u As New utilities()
         Assert.True(Web.Read(u, "asym.ldt").Ok)
-        Dim file = IO.Path.GetTempFileName() & ".ies", err As String = ""
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ies"), err As String = ""
         Assert.True(u.DumpFormattedPhotoFile(file, err), err)
         Dim back = Web.Read(u, file)
+        IO.File.Delete(file)
         Dim w = Web.Read(New utilities(), "asym.ldt")
         Assert.True(back.Ok, back.Err)
         Assert.Equal(w.VertAngles, back.VertAngles)
