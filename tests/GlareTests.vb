@@ -19,6 +19,10 @@ Public Class GlareTests
         ' G = SLI + 0.97·log 1 + 4.41·log 10 (height) - 1.46·log 10 (per km) = 8.08.
         Assert.Equal(5.13, sli, 2)
         Assert.Equal(8.08, mark, 2)
+        ' More at 88 than at 80 takes the ratio as 1: SLI = 13.84 - 3.31·log 100 = 7.22, G = 10.17.
+        Web.Load(u, 1, {0, 80, 88, 90}, {0}, {New Double() {1000, 100, 1000, 0}})
+        u.CalcGlareMark(1, 0, 1, 10, sli, mark)
+        Assert.Equal({7.22, 10.17}, {Math.Round(sli, 2), Math.Round(mark, 2)})
         ' TGR = 27 + 24·log(10·100 / 10) = 75; no surround gives the floor of 10.
         Assert.Equal(75, u.CalcGlareRating(100, 10), 3)
         Assert.Equal(10, u.CalcGlareRating(100, 0))

@@ -904,11 +904,12 @@ Partial Module Module1
 		DefaultAngle = 88
 		DefaultSecAngle = 270
 		LowValue = gfnCandelaValue(DefaultAngle, DefaultSecAngle) 'Find Cd at 88 degrees
-		' The 88 degree value is floored at 1 so the ratio stays finite, and the ratio is capped
-		' at 50.
+		' The 88 degree value is floored at 1 so the ratio stays finite, and the ratio is kept
+		' between 1 and 50, so its log is never negative under the square root below.
 		If LowValue < 1 Then LowValue = 1
 		FirstCalcValue = HighValue / LowValue
 		If FirstCalcValue > 50 Then FirstCalcValue = 50
+		If FirstCalcValue < 1 Then FirstCalcValue = 1
 
 		If HighValue <= 0 Then 'Natural log must be of a number greater than zero
 			Ln1 = 0
