@@ -60,5 +60,11 @@ Public Class ZonalTests
         Dim beam, field, total As Single, zones(,) As Single = Nothing, inField(,) As Boolean = Nothing, h, v As Short
         u.CalcZonalLumensFlood(beam, field, total, zones, inField, h, v)
         Assert.Equal({628.3, 628.3, 628.3}, {Math.Round(beam, 1), Math.Round(field, 1), Math.Round(total, 1)})
+        ' Planes -85, -5, 5, 85 hold no plane 0: all are summed and copied, 2·100·π·2·sin 85.
+        Web.Load(u, 2, {-90, -45, 0, 45, 90}, {-85, -5, 5, 85}, {row, row, row, row})
+        total = 0
+        u.CalcZonalLumensFlood(beam, field, total, zones, inField, h, v)
+        Assert.Equal(1251.9, Math.Round(total, 1))
+        Assert.Equal(0S, h)
     End Sub
 End Class

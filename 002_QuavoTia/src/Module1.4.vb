@@ -536,13 +536,14 @@ Partial Module Module1
         End If
         'Find phi=0 for both - store as AxialHorAngleNo or AxialVertAngleNo
         For aa = 1 To ginNumberofHorAngles
-            ' If no horizontal angle is exactly 0, AxialHor stays 0 and the loops below start at
-            ' index 0. AxialVert is only reported back.
+            ' If no horizontal angle is exactly 0, 0 is reported and the loops below start at
+            ' plane 1. AxialVert is only reported back.
             If gsnHorAngles(aa) = 0 Then
                 AxialHor = aa : Exit For
             End If
         Next aa
         AxialHorAngleNo = AxialHor
+        If AxialHor = 0 Then AxialHor = 1
         For bb = 1 To ginNumberofVertAngles
             If gsnVertAngles(bb) = 0 Then
                 AxialVert = bb : Exit For
