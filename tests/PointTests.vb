@@ -29,6 +29,8 @@ Public Class PointTests
         Assert.Equal(4.0F, u.CalcPtxPtNoCosCorrection(10, 0, 0, 0, 0), 3)
         u.InitPTxPT(0, 0, 0)
         Assert.True(u.CalcPtxPtHemiIllum(0, 0, 0, 0, 0) > 0)
+        ' Level with the light, 100 cd at 10 on all sides: 100·2 / (4·10²) = 0.5.
+        Assert.Equal(0.5F, u.CalcPtxPtHemiIllum(10, 0, 10, -99, -99), 3)
         ' Semi-cylindrical, the meter turned 30 degrees from the light's plane:
         ' 800·(1 + cos 30)·cos²45·sin 45 / (π·10²) = 1.680.
         u.InitPTxPT(0, 0, 0)

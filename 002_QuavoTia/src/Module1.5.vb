@@ -1416,10 +1416,11 @@ AfterV:
         ' take from cd to Ft-c
         CandelaValue = candelai
 
-        ' Hemispherical illuminance here is I·(cos³ + cos²)/(4·dz²). dz is the vertical offset
-        ' PtntZ, not the slant distance. Example: 1000 cd, cosine 1 and dz = -10 give 1000·2/400 =
-        ' 5. A non-directional source keeps the cosine at 1, so for it this reduces to I/(2·dz²).
-        intenc = (candelai * (System.Math.Pow(CosineICorrection, 3) + System.Math.Pow(CosineICorrection, 2))) / (4.0# * (PtntZ * PtntZ))
+        ' Hemispherical illuminance here is I·(1 + cos)/(4·d²), with d the slant distance, so a
+        ' point level with the luminaire stays finite. Example: 1000 cd, cosine 1 and d = 10 give
+        ' 1000·2/400 = 5. A non-directional source keeps the cosine at 1, so for it this reduces
+        ' to I/(2·d²).
+        intenc = (candelai * (1 + CosineICorrection)) / (4.0# * (MvrLngth * MvrLngth))
 
         If NoRounding = True Then
             gfnCalcPtxPtHemiIllum = intenc
