@@ -536,7 +536,9 @@ DoneCD2:
                         VertexHeadings(2) = LineY2(LineIndex, NumSegs)
                         VertexTilts(2) = LineZ2(LineIndex, NumSegs)
 
-                        If gfnRoundSysResOverloadD(PtX(PtCt)) = gfnRoundSysResOverloadD(X1) And gfnRoundSysResOverloadD(PtY(PtCt)) = gfnRoundSysResOverloadD(Y1) Then
+                        ' X1 and Y1 may already be shifted by the first point's offset, so the
+                        ' point is compared with the line's own first vertex.
+                        If gfnRoundSysResOverloadD(PtX(PtCt)) = gfnRoundSysResOverloadD(LineX(LineIndex, 1)) And gfnRoundSysResOverloadD(PtY(PtCt)) = gfnRoundSysResOverloadD(LineY(LineIndex, 1)) Then
                             TL = False
                             ' This call reverses the current segment and overwrites seg0Az, sep
                             ' and TheBearing. The tilt rules below therefore use the reversed
