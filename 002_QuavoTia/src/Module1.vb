@@ -382,9 +382,12 @@ Partial Module Module1
                 snWidOsetHigh = snWidEnd
             Else
                 ' When not centred, the count is the side length divided by the cosine of the
-                ' slope and by the spacing. A cosine of exactly zero gives a count of 0.
+                ' slope and by the spacing. A slope of exactly 90 uses the side length alone, as
+                ' the cosine of 90 * agiRadians is not exactly zero.
                 snCArray = Math.Cos(snLenOrientNormal * agiRadians)
-                If snCArray <> 0 Then
+                If (snLenOrientNormal = 90) Then
+                    snCArray = snWidOrient / PtSpcLr
+                ElseIf snCArray <> 0 Then
                     snCArray = snWidOrient / Math.Cos(snLenOrientNormal * agiRadians) / PtSpcLr
                 Else
                     snCArray = 0
