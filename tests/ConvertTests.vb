@@ -65,5 +65,9 @@ Public Class ConvertTests
         u.LuminousBox(0.5, 1, 0.2, x1, y1, z1, x2, y2, z2, kind)
         Assert.Equal(3S, kind)
         Assert.Equal({-0.5F, -0.25F, -0.1F, 0.5F, 0.25F, 0.1F}, {x1, y1, z1, x2, y2, z2})
+        ' A negative width with no length and the same height is a vertical circle, flat in X.
+        u.LuminousBox(-1, 0, -1, x1, y1, z1, x2, y2, z2, kind)
+        Assert.Equal(7S, kind)
+        Assert.Equal({0F, -0.5F, -0.5F, 0F, 0.5F, 0.5F}, {x1, y1, z1, x2, y2, z2})
     End Sub
 End Class

@@ -67,5 +67,11 @@ Public Class GlareTests
         ' H' = 44.78, I = 1447.8, area 12.55: 178642.
         Assert.InRange(data(2, 2), 25385 - 25, 25385 + 25)
         Assert.InRange(data(2, 5), 178642 - 180, 178642 + 180)
+        ' A negative height makes a domed cylinder (12), and a negative width with no length and
+        ' the same height a vertical circle (7).
+        u.LuminaireLuminanceData(1, -1, 2, -3, kind, data)
+        Assert.Equal(12S, kind)
+        u.LuminaireLuminanceData(1, -1, 0, -1, kind, data)
+        Assert.Equal(7S, kind)
     End Sub
 End Class

@@ -737,7 +737,8 @@ Partial Public Class utilities
 		ElseIf lsnH < 0 And (lsnV = 0 Or lsnV = lsnH) And lsnD = 0 Then
 			'Vertical Circle Disk
 			LDType = 4
-		ElseIf lsnH < 0 And (lsnV = 0 Or lsnV = lsnH) And lsnD < 0 Then
+		ElseIf lsnH < 0 And (lsnV = lsnH Or (lsnV = 0 And lsnD <> lsnH)) And lsnD < 0 Then
+			' Zero length with the height equal to the width is left for type 7 below.
 			LDType = 6
 		ElseIf lsnH < 0 And (lsnV = 0 Or lsnV = lsnH) And lsnD > 0 Then
 			LDType = 5
@@ -746,10 +747,10 @@ Partial Public Class utilities
 			LDType = 8
 		ElseIf lsnH > 0 And (lsnV = 0 Or lsnV = lsnD) And lsnD < 0 Then
 			LDType = 10
-		ElseIf lsnH < 0 And lsnV > 0 Then
+		ElseIf lsnH < 0 And lsnV > 0 And lsnD >= 0 Then
 			'Vertical Half Cylinder
 			LDType = 11
-		ElseIf lsnH > 0 And lsnV < 0 Then
+		ElseIf lsnH > 0 And lsnV < 0 And lsnD >= 0 Then
 			'Horizontal Half Cylinder
 			LDType = 11
 		ElseIf lsnH < 0 And lsnV > 0 And lsnD < 0 Then

@@ -722,8 +722,8 @@ Partial Public Class utilities
             LumBoxX2 = width / 2
             LumBoxY2 = width / 2
             LumBoxZ2 = 0
-        ElseIf width < 0 And (length = 0 Or length = width) And height < 0 Then
-            'sphere
+        ElseIf width < 0 And (length = width Or (length = 0 And height <> width)) And height < 0 Then
+            'sphere; zero length with the height equal to the width is the vertical circle below
             LDType = 6
             width = Abs(width)
             LumBoxX1 = -width / 2
