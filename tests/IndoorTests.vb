@@ -49,5 +49,12 @@ Public Class IndoorTests
         ' Less than 60% down: no criteria.
         u.CalcSpcCriteria(0.5, sx, sy, diameter)
         Assert.Equal({0F, 0F, 0F}, {sx, sy, diameter})
+        ' Nothing straight down has no half value either, here and in CalcCU.
+        Web.Load(u, 1, {0, 30, 60, 90, 180}, {0}, {New Double() {0, 800, 400, 100, 0}})
+        u.CalcSpcCriteria(1, sx, sy, diameter)
+        Assert.Equal({0F, 0F, 0F}, {sx, sy, diameter})
+        Dim cu As Single
+        u.CalcCU(0.8, 0.5, 0.2, 0, cu, sx, sy)
+        Assert.Equal({0F, 0F}, {sx, sy})
     End Sub
 End Class

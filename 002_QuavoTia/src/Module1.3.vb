@@ -550,6 +550,12 @@ Partial Module Module1
             PtY = 0
             PtZ = 0
             Dist1 = gfnCalcPtxPt(PtX, PtY, PtZ, 0, 0, 0, False, False)
+            ' With nothing straight below there is no half value to look for.
+            If Dist1 <= 0 Then
+                SpcCriteriaX = 0
+                SpcCriteriaY = 0
+                Exit Sub
+            End If
             PtX = 0.01 : ObsY = 0 : ObsZ = 1
 
             ' The point steps outward by 0.01 until the value there is at most half the value

@@ -42,6 +42,13 @@ Partial Module Module1
             mirroredin2 = False
             mirroredout2 = False
             snfirstlumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+            ' With nothing straight below there is no half value to look for.
+            If snfirstlumens <= 0 Then
+                SpcCriteriaX = 0
+                SpcCriteriaY = 0
+                SpcCriteriaDia = 0
+                Exit Sub
+            End If
 
             '****************THIS IS TO GET X DISTANCE************************************
             uvect1L = 0.01 : dbLumLocY = 0 : dbLumLocZ = 1
