@@ -309,6 +309,8 @@ Partial Module Module1
                         '  segment alone gives the offset azimuth
                         If gfnNoLine(BeginX, BeginY, 0, EndX, EndY, 0) = True Then
                             gsbCalcOrientTilt(BegSegX, BegSegY, BegSegZ, EndSegX, EndSegY, EndSegZ, SegAzimuth1, SegAngle1, ArcLengthaxae, ArcLengthaxab, False)
+                            ' The last segment's end below is offset square to SegAzimuth2.
+                            SegAzimuth2 = SegAzimuth1
                             If OffsetDirection = 0 Then
                                 SegAzimuth = SegAzimuth1 - 90
                             Else
