@@ -45,6 +45,29 @@ Public Class ConvertTests
     End Sub
 
     <Fact>
+    Public Sub CombineCountsWholeStepsAndKeepsDecimalsUnderACommaLocale()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim u As New utilities(), t As Short
+            Web.Load(u, 1, {0, 45, 90}, {0}, {New Double() {1000.25, 800.5, 100.75}})
+            u.InitPTxPT(0, 0, 0)
+            ' Planes 0 to 10 by 4 are 0, 4 and 8; the candela keep their two decimals.
+            Dim pw() As Double = Nothing, nv, nh As Short, v() As Single = Nothing, h() As Single = Nothing, c(,) As Double = Nothing
+            u.CombinePhotoData(pw, "0, 10, 4", "0, 90, 45", 0, 1, {0.0, 0}, {0.0, 0}, {0.0, 1}, {0.0F, 0}, {0.0F, 0}, {0.0F, 0}, {0.0F, 0}, {0.0F, 1}, {0.0F, 180})
+            u.PhotometricDataRetrieve(t, nv, nh, v, h, c)
+            Assert.Equal({0F, 0, 4, 8}, h)
+            Assert.Equal({1000.25, 800.5}, {c(1, 1), c(3, 2)})
+            ' Lengths are rounded to 0.001 whatever the locale: 0.3-0.4 is 0.5 long.
+            Dim o, rad, tilt, l As Single
+            u.CalcOrientTilt(0, 0, 0, 0.3, 0.4, 0, o, rad, tilt, l)
+            Assert.Equal(0.5F, l)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MirrorsAndLuminousBox()
         Dim u As New utilities()
         ' A 45 degree mirror through the origin sends (2,0) to (0,2) and orientation 30 to 60.

@@ -88,7 +88,7 @@ Partial Module Module1
 
             For nBanksv = 1 To ginNumberofVertAngles
                 Dim tempstriCenv As String
-                tempstriCenv = CStr(gdbCandela(nBanksh, nBanksv))
+                tempstriCenv = ToInvariantString(gdbCandela(nBanksh, nBanksv), "R")
                 Dim istrLen As Short
                 istrLen = InStr(tempstriCenv, ".")
                 Dim iRound As Short

@@ -694,7 +694,7 @@ Partial Module Module1
         '
         '=========================================================
 
-        If Val(CStr(Value)) <> 0 Then
+        If Value <> 0 Then
             ' Same 0.001 grid as gfnRoundSysResOverloadD, in Single.
             gfnRoundSysResOverloadS = Int(Value * 1000 + 0.5) / 1000
         Else
@@ -711,7 +711,7 @@ Partial Module Module1
         '
         '=========================================================
 
-        If Val(CStr(Value)) <> 0 Then
+        If Value <> 0 Then
             ' Rounds half up to 0.001, for example 2.0006 -> 2.001. This is the grid used for
             ' every coordinate equality test here.
             gfnRoundSysResOverloadD = Int(Value * 1000 + 0.5) / 1000

@@ -65,7 +65,7 @@ Partial Module Module1
         ' at position 3 of 6, so that value has 3 decimals.
         For L As Integer = 1 To ginNumberofHorAngles
             For M As Integer = 1 To ginNumberofVertAngles
-                sinput = CStr(gdbCandela(L, M))
+                sinput = ToInvariantString(gdbCandela(L, M), "R")
                 Dim intindex As Integer = InStr(sinput, ".")
                 Dim intDecimals As Integer
                 If intindex > 0 Then intDecimals = Len(sinput) - intindex Else intDecimals = 0
@@ -110,8 +110,9 @@ Partial Module Module1
             HorAngles(IndexLoc) = temparray(C)
             HorEnd(IndexLoc) = temparray(C + 1)
             HorIncrement(IndexLoc) = temparray(C + 2)
-            ' Count total angles sum for total array sizing need
-            TotalHorAngles = CInt(TotalHorAngles + ((HorEnd(IndexLoc) - HorAngles(IndexLoc)) / HorIncrement(IndexLoc) + 1))
+            ' Count total angles sum for total array sizing need: whole increments only, as
+            ' the loop below makes them, so 0 to 10 by 4 counts 0, 4 and 8.
+            TotalHorAngles = CInt(TotalHorAngles + Int(gfnRoundSysResOverloadS((HorEnd(IndexLoc) - HorAngles(IndexLoc)) / HorIncrement(IndexLoc))) + 1)
         Next
         ' Now add in all the angles for calculation of angles
         ReDim HorActualEnd(TotalHorAngles)
@@ -144,7 +145,7 @@ Partial Module Module1
             VertEnd(IndexLoc) = temparray(C + 1)
             VertIncrement(IndexLoc) = temparray(C + 2)
             ' Count total angles sum for total array sizing need
-            TotalVertAngles = CInt(TotalVertAngles + ((VertEnd(IndexLoc) - VerAngles(IndexLoc)) / VertIncrement(IndexLoc) + 1))
+            TotalVertAngles = CInt(TotalVertAngles + Int(gfnRoundSysResOverloadS((VertEnd(IndexLoc) - VerAngles(IndexLoc)) / VertIncrement(IndexLoc))) + 1)
         Next
         ReDim VertActualEnd(TotalVertAngles)
 

@@ -788,7 +788,7 @@ Partial Module Module1
         ' how many decimals the new values keep.
         For intCount = 1 To ginNumberofHorAngles
             For intCount2 = 1 To ginNumberofVertAngles
-                dbZParam1String = gdbCandela(intCount, intCount2)
+                dbZParam1String = ToInvariantString(gdbCandela(intCount, intCount2), "R")
                 intDecPos = InStr(dbZParam1String, ".")
                 If intDecPos > 0 Then
                     intFieldWidth = Len(dbZParam1String) - intDecPos

@@ -458,7 +458,7 @@ Partial Public Class utilities
 
                     ' The decimal count comes from the value's text form, e.g. 123.45 keeps 2
                     ' places. With FluxPerLamp 5 and Multiplier 1 it is stored as 617.25.
-                    AngleString = CStr(i1)
+                    AngleString = ToInvariantString(i1, "R")
                     ' Round the result to as many places past the decimal point
                     ' as the value read from the file has.
                     DecPoint = InStr(AngleString, ".")
