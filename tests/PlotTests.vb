@@ -71,6 +71,11 @@ Public Class PlotTests
         Assert.Equal(1000, ill(37, 1), 1)
         Assert.Equal(500, ill(19, 1), 1)
         Assert.Equal(1000, ill(37, 37), 1)
+        ' Photometry type 1 with V -90..90: V -45 reads its own 500 cd, (500 + 62.5)·200/1062.5 up.
+        Web.Load(u, 1, {-90, -45, 0, 45, 90}, {0}, {New Double() {0, 500, 1000, 500, 0}})
+        p = New Plot
+        u.PlotTypeBCartesian(200, 1, 5, p.X1, p.Y1, p.X2, p.Y2, p.Color, False, 6, 0, "V", 1000, p.Label, p.LabelX, p.LabelY, p.LabelColor, p.LabelFont)
+        Assert.Equal(1, p.Find(-100, 11.76, -50, 105.88))
     End Sub
 
     <Fact>

@@ -907,7 +907,7 @@ Partial Module Module1
         VertIdxEnd = ginNumberofVertAngles
         For Idx1 = 1 To ginNumberofVertAngles
             If gsnVertAngles(Idx1) > VertAngle Then
-                If ginPhotoType = 1 And gsnVertAngles(Idx1) = 0 Then
+                If ginPhotoType = 1 And gsnVertAngles(Idx1) = 0 And Idx1 = 1 Then
                     gfnCandelaValue = gdbCandela(1, 1)
                     Exit Function
                 ElseIf Idx1 = 1 Then

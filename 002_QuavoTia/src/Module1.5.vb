@@ -908,7 +908,7 @@ Partial Module Module1
                     ' For type 1, a first greater angle of 0 means the target is negative.
                     ' gdbCandela(1, 1) is then used as is and the horizontal search and
                     ' interpolation are skipped. The scale factors at AfterV still apply.
-                    If ginPhotoType = 1 And gsnVertAngles(intHtemp2V) = 0.0# Then
+                    If ginPhotoType = 1 And gsnVertAngles(intHtemp2V) = 0.0# And intHtemp2V = 1 Then
                         candelai = gdbCandela(1, 1)
                         GoTo AfterV
                     Else
@@ -1351,7 +1351,7 @@ AfterV:
             intHtemp3V = ginNumberofVertAngles
             For intHtemp2V = 1 To ginNumberofVertAngles
                 If gsnVertAngles(intHtemp2V) > CalcPtnTiltv Then
-                    If ginPhotoType = 1 And gsnVertAngles(intHtemp2V) = 0.0# Then
+                    If ginPhotoType = 1 And gsnVertAngles(intHtemp2V) = 0.0# And intHtemp2V = 1 Then
                         candelai = gdbCandela(1, 1)
                         GoTo AfterV
                     Else

@@ -242,7 +242,7 @@ Partial Module Module1
             hh = ginNumberofVertAngles
             For i = 1 To ginNumberofVertAngles
                 If gsnVertAngles(i) > TV Then
-                    If ginPhotoType = 1 And gsnVertAngles(i) = 0 Then
+                    If ginPhotoType = 1 And gsnVertAngles(i) = 0 And i = 1 Then
                         cd = gdbCandela(1, 1)
                         GoTo DoneCD2
                     End If

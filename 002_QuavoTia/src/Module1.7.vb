@@ -905,7 +905,7 @@ Partial Module Module1
                 ' For Type A, a negative vertical angle against a grid starting at 0 returns the
                 ' candela at the first horizontal and first vertical index, whatever the
                 ' horizontal angle.
-                If ginPhotoType = 1 And gsnVertAngles(I) = 0 Then
+                If ginPhotoType = 1 And gsnVertAngles(I) = 0 And I = 1 Then
                     CDValue = gdbCandela(1, 1)
                     Exit Sub
                 End If
