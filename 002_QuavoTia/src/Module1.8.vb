@@ -38,6 +38,8 @@ Partial Module Module1
         '            to see if Cd at that angle >= CutoffCandela ****
         Dim i9 As Single
         i9 = (TempAngV2 - TempAngV1) / 10
+        ' Equal angles take the one sample, since a zero step would never end the loop.
+        If i9 = 0 Then i9 = 1
         ' Takes eleven samples from TempAngV1 to TempAngV2. The extra half step keeps Single
         ' rounding from dropping the last one. Example: 20 to 40 steps by 2.
         For iA As Single = TempAngV1 To TempAngV2 + i9 / 2 Step i9
