@@ -15,9 +15,9 @@ Public Class Web
 
     Public Shared ReadOnly Folder As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data") & "/"
 
-    ''' <summary>Reads data/Name through InputPhotoFileUniversal.</summary>
-    Public Shared Function Read(u As QuavoTia.utilities, name As String) As Web
-        Dim w As New Web
+    ''' <summary>Reads data/Name through InputPhotoFileUniversal, MaxCd passed in as given.</summary>
+    Public Shared Function Read(u As QuavoTia.utilities, name As String, Optional maxCd As Double = 0) As Web
+        Dim w As New Web With {.MaxCd = maxCd}
         w.Ok = u.InputPhotoFileUniversal(IO.Path.Combine(Folder, name), w.Keywords, w.TiltInclude, w.LampGeo, w.TiltAngles, w.TiltFactors, w.Lamps, w.LumensPerLamp, w.Multiplier, w.PhotoType, w.UnitsType, w.Width, w.Length, w.Height, w.BallastFactor, w.Watts, w.VertAngles, w.HorAngles, w.Candela, w.MaxCd, w.MaxCdVert, w.MaxCdHor, w.Err)
         Return w
     End Function

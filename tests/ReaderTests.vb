@@ -39,8 +39,10 @@ Public Class ReaderTests
         Assert.Equal(800, w.Candela(5, 2))
         Assert.Equal("[LUMINAIRE] Test luminaire", w.Keywords(6))
         ' Rotational symmetry: one plane at 0.
-        w = Web.Read(u, "round.ldt")
+        ' A larger maximum left in the caller's variable is replaced by this file's.
+        w = Web.Read(u, "round.ldt", 5000)
         Assert.True(w.Ok, w.Err)
+        Assert.Equal(1000, w.MaxCd)
         Assert.Equal({0F, 0F}, w.HorAngles)
         Assert.Equal({0.0, 1000, 800, 200}, {w.Candela(0, 0), w.Candela(1, 1), w.Candela(1, 2), w.Candela(1, 3)})
     End Sub

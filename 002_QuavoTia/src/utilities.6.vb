@@ -561,8 +561,9 @@ ErrorHandler:
 
             ' Look for non-circularly symmetric candela values
             VertAdjust = False
-            ' MaxCD is not cleared first. A value passed in above every candela is kept, along
-            ' with the angles passed in. On a tie, the larger vertical angle wins.
+            ' MaxCD is not cleared first, so a value passed in above every candela is kept here;
+            ' gsbPhotometricData below sets the maximum and angles that are returned. On a tie,
+            ' the larger vertical angle wins.
             For C1 = 1 To NumAj
                 For L1 = 1 To NumAi
                     If Candela(C1, L1) > MaxCD Then
