@@ -43,6 +43,16 @@ Public Class PlotTests
             Assert.Equal(100, Math.Sqrt((p.X1(i) - 200) ^ 2 + (p.Y1(i) - 200) ^ 2), 1)
             Assert.Equal(100, Math.Sqrt((p.X2(i) - 200) ^ 2 + (p.Y2(i) - 200) ^ 2), 1)
         Next
+        ' So do the round web and those ending at 180 and at 270.
+        For Each hor In {New Single() {0}, New Single() {0, 90, 180}, New Single() {90, 180, 270}}
+            Web.Load(u, 1, {0, 30, 90}, hor, hor.Select(Function(a) Row(600)).ToArray())
+            p = New Plot
+            u.PlotTypeC(400, 1, {0F, 30F}, {0, 7}, p.X1, p.Y1, p.X2, p.Y2, p.Color, False, 6, 0, {"", "30"}, 1200, p.Label, p.LabelX, p.LabelY, p.LabelColor, p.LabelFont)
+            Assert.True(UBound(p.X1) > 1)
+            For i = 1 To UBound(p.X1)
+                Assert.Equal(100, Math.Sqrt((p.X1(i) - 200) ^ 2 + (p.Y1(i) - 200) ^ 2), 1)
+            Next
+        Next
         ' Cartesian: -90..90 across 200 pixels from x -100, candela labels up the middle.
         p = New Plot
         u.PlotCartesian(200, 5, True, p.X1, p.Y1, p.X2, p.Y2, p.Color, True, 1000, 6, 0, p.Label, p.LabelX, p.LabelY, p.LabelColor, p.LabelFont)
