@@ -115,7 +115,11 @@ Partial Module Module1
             Next I
         Else
 
-            If NoLines = 1 Then
+            ' With every segment dropped there is no line to offset sideways.
+            If NoLines = 0 Then
+                gfnCalcOffsetLine = False
+                Exit Function
+            ElseIf NoLines = 1 Then
                 BeginX = LineX(1)
                 BeginY = LineY(1)
                 BeginZ = LineZ(1)
@@ -411,8 +415,8 @@ Partial Module Module1
         ' Returns: True if procedure completes successfully, false if not
         '          and an error message is set in RtnErrMsg      
         '==========================================================
+        Dim PFF As Short 'Photof FIle
         Try
-            Dim PFF As Short 'Photof FIle
             Dim I, J As Integer
 
 
@@ -467,6 +471,7 @@ Partial Module Module1
             gfnDumpFormattedPhotofile = True
         Catch Excep As Exception
             'Come here with any error
+            FileClose(PFF)
             gfnDumpFormattedPhotofile = False
             ' RtnErrMsg is set only on failure. On success it keeps the caller's value.
             RtnErrMsg = Err.Description

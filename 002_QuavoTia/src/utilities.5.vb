@@ -525,6 +525,9 @@ ExitInputPhotoFile:
             CalcBUGRating = True
         Catch ex As Exception
             CalcBUGRating = False
+            ' The file is closed, and a part-read rating is dropped so the next call reads it anew.
+            FileClose(fileNum)
+            LCSRating.RatingDesc = ""
             ' ErrMsg is set only on failure; the success path leaves it as passed in.
             ErrMsg = "Unable to calculate LCS Rating - " & _
                 "An error occurred while attempting to read the LCSRating.txt file: " & Err.Description & _

@@ -518,10 +518,14 @@ Partial Public Class utilities
             ' Colors are Win32 COLORREF integers laid out as 0x00BBGGRR, not ARGB.
             penColor = Drawing.ColorTranslator.FromWin32(PlotColor(I))
             ' Y is flipped as ImageSize - Y, so plot Y grows upward from the bottom edge.
-            myGraphic.DrawLine(New Pen(penColor), PlotX1(I), ImageSize - PlotY1(I), PlotX2(I), ImageSize - PlotY2(I))
+            Dim linePen As New Pen(penColor)
+            myGraphic.DrawLine(linePen, PlotX1(I), ImageSize - PlotY1(I), PlotX2(I), ImageSize - PlotY2(I))
+            linePen.Dispose()
         Next
+        myGraphic.Dispose()
 
-        Return BmptoByte(bitmapGraphic)
+        BuildPlotImage = BmptoByte(bitmapGraphic)
+        bitmapGraphic.Dispose()
 
     End Function
     Public Function BmptoByte(ByVal _bitmap As Bitmap) As Byte()
