@@ -128,7 +128,7 @@ Module CONTOUR
     Public Sub gsbCalcSegment(ByRef IndexLrNew As Short, ByRef IndexTbNew As Short, ByRef IndexLrOld As Short, ByRef IndexTbOld As Short)
 
         'prepare to calculate iso value location between grid points
-        Dim lsnXWeight As Single
+        Dim lsnWeight As Single
         Dim ldbXRot As Double, ldbYRot As Double, ldbZRot As Double
         Dim ldbX1 As Double, ldbY1 As Double, ldbZ1 As Double
         ' Kept between calls, so each new segment runs from the point found by the previous call
@@ -140,12 +140,12 @@ Module CONTOUR
         ' Interpolation fraction from the second index pair toward the first. Example: value 10 at
         ' row 3, value 20 at row 4 and level 12 give 0.2 and row 3.2. Equal values leave the
         ' fraction at 0, placing the point on the second pair and avoiding division by zero.
-        lsnXWeight = gsnGridValues(IndexTbNew, IndexLrNew) - gsnGridValues(IndexTbOld, IndexLrOld)
-        If lsnXWeight Then lsnXWeight = (gsnCurIsoValue - gsnGridValues(IndexTbOld, IndexLrOld)) / lsnXWeight
+        lsnWeight = gsnGridValues(IndexTbNew, IndexLrNew) - gsnGridValues(IndexTbOld, IndexLrOld)
+        If lsnWeight Then lsnWeight = (gsnCurIsoValue - gsnGridValues(IndexTbOld, IndexLrOld)) / lsnWeight
 
         'determine estimated position of where the isovalue would be using linear interpolation
-        ldbY1 = lsnXWeight * (IndexLrNew - IndexLrOld) + IndexLrOld
-        ldbZ1 = lsnXWeight * (IndexTbNew - IndexTbOld) + IndexTbOld
+        ldbY1 = lsnWeight * (IndexLrNew - IndexLrOld) + IndexLrOld
+        ldbZ1 = lsnWeight * (IndexTbNew - IndexTbOld) + IndexTbOld
 
         ' Index 1 maps to distance 0. Example: row 3.2 with spacing 5 gives 11.
         ldbY1 = gsnGridSpcLr * (ldbY1 - 1)   'convert the estimated position to workspace distances relative to the gridcell[1,1]
@@ -233,9 +233,9 @@ Module CONTOUR
     Public Sub gsbContourNow()
 
         'declare working variables
-        Dim lgCount As Integer, lgNoIso As Integer, lgTemp As Integer
+        Dim lgCount As Integer, lgNoIso As Integer
         Dim lgColCount As Integer, lgRowCount As Integer, lgIndex As Integer
-        Dim lgMaxLoops As Integer, lgLoopDepth As Integer, lgI As Integer
+        Dim lgMaxLoops As Integer, lgLoopDepth As Integer
 
 
         'dtermine how many route rings to check
@@ -272,47 +272,38 @@ Module CONTOUR
                     'cycle through each ring of grid cells, detecting if there
                     'is an isoline located in the grid cell
                     'and if so call subroutine gsbLookForPt() to trace the isoline from this gridcell
-                    lgTemp = lgRowCount - 1
                     ' Each edge is tested in both directions, because gsbLookforPt only starts on
                     ' a step from above the level to at or below it. This side runs down the
                     ' ring's first column.
-                    For lgIndex = lgLoopDepth To lgTemp
+                    For lgIndex = lgLoopDepth To lgRowCount - 1
                         Call gsbLookforPt(lgLoopDepth, lgIndex, 1)
                         Call gsbLookforPt(lgLoopDepth, lgIndex, 2)
-                        lgI = lgLoopDepth + 1
-                        Call gsbLookforPt(lgI, lgIndex, 4)
+                        Call gsbLookforPt(lgLoopDepth + 1, lgIndex, 4)
                     Next lgIndex
 
-                    lgTemp = lgColCount - 1
-                    For lgIndex = lgLoopDepth To lgTemp
+                    For lgIndex = lgLoopDepth To lgColCount - 1
                         Call gsbLookforPt(lgIndex, lgRowCount, 2)
                         Call gsbLookforPt(lgIndex, lgRowCount, 3)
-                        lgI = lgRowCount - 1
-                        Call gsbLookforPt(lgIndex, lgI, 1)
+                        Call gsbLookforPt(lgIndex, lgRowCount - 1, 1)
                     Next lgIndex
 
-                    lgTemp = lgLoopDepth + 1
-                    For lgIndex = lgRowCount To lgTemp Step -1
+                    For lgIndex = lgRowCount To lgLoopDepth + 1 Step -1
                         Call gsbLookforPt(lgColCount, lgIndex, 3)
                         Call gsbLookforPt(lgColCount, lgIndex, 4)
-                        lgI = lgColCount - 1
-                        Call gsbLookforPt(lgI, lgIndex, 2)
+                        Call gsbLookforPt(lgColCount - 1, lgIndex, 2)
                     Next lgIndex
 
-                    lgTemp = lgLoopDepth + 1
-                    For lgIndex = lgColCount To lgTemp Step -1
+                    For lgIndex = lgColCount To lgLoopDepth + 1 Step -1
                         Call gsbLookforPt(lgIndex, lgLoopDepth, 4)
                         Call gsbLookforPt(lgIndex, lgLoopDepth, 1)
-                        lgI = lgLoopDepth + 1
-                        Call gsbLookforPt(lgIndex, lgI, 3)
+                        Call gsbLookforPt(lgIndex, lgLoopDepth + 1, 3)
                     Next lgIndex
 
                     'if the inside isoline is not over then check if a segment needs to be made
                     If (lgColCount - lgLoopDepth > 1) And (lgRowCount - lgLoopDepth > 1) Then
                         ' Covers the one edge the four sides above leave out when the ring still
                         ' has an inside.
-                        lgI = lgLoopDepth + 1
-                        Call gsbLookforPt(lgLoopDepth, lgI, 2)
+                        Call gsbLookforPt(lgLoopDepth, lgLoopDepth + 1, 2)
                     End If
 
 
@@ -347,9 +338,8 @@ Module CONTOUR
 
         'DirModeIndex initialized as ARGUEMENT of this function
 
-        lgDirMode2 = DirModeIndex
-        lgIndexLrNew = lgIndexLr + ginDirLROffset(lgDirMode2)
-        lgIndexTbNew = lgIndexTb + ginDirTBOffset(lgDirMode2)
+        lgIndexLrNew = lgIndexLr + ginDirLROffset(DirModeIndex)
+        lgIndexTbNew = lgIndexTb + ginDirTBOffset(DirModeIndex)
 
         ' A start needs the first point above the level and the second at or below it, so every
         ' trace begins with the higher point first.
@@ -478,7 +468,7 @@ Module CONTOUR
         Next lgRow
 
         ' 1.25 times a cell diagonal. Example: spacings 3 and 4 give 5 × 1.25 = 6.25.
-        gsnMaxSegLength = CSng(Math.Sqrt(gsnGridSpcLr * gsnGridSpcLr + gsnGridSpcTb * gsnGridSpcTb) * 1.25) 'multiplier for max segment length
+        gsnMaxSegLength = Math.Sqrt(gsnGridSpcLr * gsnGridSpcLr + gsnGridSpcTb * gsnGridSpcTb) * 1.25 'multiplier for max segment length
 
         ' IsoColors needs at least as many entries as IsoValues.
         lgNoIso = UBound(IsoValues)
