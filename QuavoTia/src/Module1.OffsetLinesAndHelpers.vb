@@ -701,7 +701,7 @@ Partial Module Module1
 
         If Value <> 0 Then
             ' Same 0.001 grid as gfnRoundSysResOverloadD, in Single.
-            gfnRoundSysResOverloadS = Int(Value * 1000 + 0.5) / 1000
+            gfnRoundSysResOverloadS = Int(Value * agiSysRes + 0.5) / agiSysRes
         Else
             gfnRoundSysResOverloadS = 0
         End If
@@ -719,7 +719,7 @@ Partial Module Module1
         If Value <> 0 Then
             ' Rounds half up to 0.001, for example 2.0006 -> 2.001. This is the grid used for
             ' every coordinate equality test here.
-            gfnRoundSysResOverloadD = Int(Value * 1000 + 0.5) / 1000
+            gfnRoundSysResOverloadD = Int(Value * agiSysRes + 0.5) / agiSysRes
         Else
             gfnRoundSysResOverloadD = 0
         End If

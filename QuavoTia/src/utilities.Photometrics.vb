@@ -182,10 +182,10 @@ Partial Public Class utilities
                                     ZoneZ + ZoneNz)
 
         ' A diffuse surface of exitance M has luminance M / pi, and luminance times area times the
-        ' cosine of the view angle gives intensity. 0.0174532925 converts degrees to radians. For
+        ' cosine of the view angle gives intensity. For
         ' example, 31.4159 FL on a 2 by 2 zone viewed at 60 degrees gives 10 * 4 * 0.5 = 20 cd.
         ' Past 90 degrees the cosine is negative, and so is the result.
-        CalcZoneIntensity = Exitance / 3.141592654 * (ZoneSize * ZoneSize) * Cos(ZoneAngle * 0.0174532925)
+        CalcZoneIntensity = Exitance / agiPI * (ZoneSize * ZoneSize) * Cos(ZoneAngle * agiRadians)
 
     End Function
 
@@ -527,8 +527,7 @@ Partial Public Class utilities
         ' Spokes are placed every 10 degrees. 0, 90, 180, 270 and 360 are skipped because the axes
         ' already cover them, leaving 32 spokes.
         For Angle2 = 0 To 360 Step 10
-            ' 0.0174532925 is pi / 180 and converts degrees to radians for Cos and Sin.
-            Angle = Angle2 * 0.0174532925
+            Angle = Angle2 * agiRadians
             If Not (Angle2 = 0 Or Angle2 = 90 Or Angle2 = 180 Or Angle2 = 270 Or Angle2 = 360) Then 'don't draw zero, 90, 180, 270 or 360 deg angle
                 ' Spokes start at the first ring rather than at the origin, so the innermost ring
                 ' is left uncluttered.
@@ -547,7 +546,7 @@ Partial Public Class utilities
             ' Each ring is drawn as 36 chords 10 degrees apart. The 0 step only seeds X1 and Y1,
             ' overwriting whatever the spoke loop left there, and the 360 step closes the circle.
             Do While Angle3 <= 360
-                Angle = Angle3 * 0.0174532925
+                Angle = Angle3 * agiRadians
                 X2 = RingWidth * CSng(i) * Cos(Angle) + xOrigin
                 Y2 = RingWidth * CSng(i) * Sin(Angle) + yOrigin
                 If Angle3 > 0 Then
@@ -802,7 +801,7 @@ Partial Public Class utilities
                     Call gsbGetCDValue(C0Vert, HorVal, PtCd)
 
 
-                    nCheckDeg = HorVal * 0.0174532925
+                    nCheckDeg = HorVal * agiRadians
                     ChkHory2 = PtCd * (RingWidth / MaxCD)
 
                     If ((PA(n) >= 0.0 And PA(n) <= 90.0) Or (PA(n) > 270.0 And PA(n) <= 360.0)) Then 'right side of the TC plot
@@ -897,7 +896,7 @@ Partial Public Class utilities
                         ' second, so keep each call's order when editing.
                         Call gsbGetCDValue(HorVal, C0Vert, PtCd)
 
-                        nCheckDeg = nCheckDeg * 0.0174532925
+                        nCheckDeg = nCheckDeg * agiRadians
                         ChkHory2 = PtCd * (RingWidth / MaxCD)
 
                         ' Here the horizontal angle is the polar angle. 0 lies along +x from the
@@ -946,7 +945,7 @@ Partial Public Class utilities
                             PtCd = 0.0
 
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = nCheckDeg * 0.0174532925
+                            nCheckDeg = nCheckDeg * agiRadians
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -979,7 +978,7 @@ Partial Public Class utilities
                             nCheckDeg = 180.0 - HorVal
                             PtCd = 0.0
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = nCheckDeg * 0.0174532925
+                            nCheckDeg = nCheckDeg * agiRadians
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -998,7 +997,7 @@ Partial Public Class utilities
                             nCheckDeg = HorVal + 180.0
                             PtCd = 0.0
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = nCheckDeg * 0.0174532925
+                            nCheckDeg = nCheckDeg * agiRadians
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1017,7 +1016,7 @@ Partial Public Class utilities
                             nCheckDeg = 360.0 - HorVal
                             PtCd = 0.0
                             Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                            nCheckDeg = nCheckDeg * 0.0174532925
+                            nCheckDeg = nCheckDeg * agiRadians
                             ChkHory2 = PtCd * (RingWidth / MaxCD)
                             ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                             ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1039,7 +1038,7 @@ Partial Public Class utilities
                                 nCheckDeg = HorVal
                                 PtCd = 0.0
                                 Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                nCheckDeg = nCheckDeg * 0.0174532925
+                                nCheckDeg = nCheckDeg * agiRadians
                                 ChkHory2 = PtCd * (RingWidth / MaxCD)
                                 ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                 ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1071,7 +1070,7 @@ Partial Public Class utilities
                                 nCheckDeg = 360.0 - HorVal
                                 PtCd = 0.0
                                 Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                nCheckDeg = nCheckDeg * 0.0174532925
+                                nCheckDeg = nCheckDeg * agiRadians
                                 ChkHory2 = PtCd * (RingWidth / MaxCD)
                                 ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                 ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1092,7 +1091,7 @@ Partial Public Class utilities
                                     nCheckDeg = HorVal
                                     PtCd = 0.0
                                     Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                    nCheckDeg = nCheckDeg * 0.0174532925
+                                    nCheckDeg = nCheckDeg * agiRadians
                                     ChkHory2 = PtCd * (RingWidth / MaxCD)
                                     ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                     ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1113,7 +1112,7 @@ Partial Public Class utilities
                                     If nCheckDeg > 360.0 Then nCheckDeg = nCheckDeg - 360.0 'feature of 270 to 360 degrees fixtures
                                     PtCd = 0.0
                                     Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                    nCheckDeg = nCheckDeg * 0.0174532925
+                                    nCheckDeg = nCheckDeg * agiRadians
                                     ChkHory2 = PtCd * (RingWidth / MaxCD)
                                     ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                     ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2
@@ -1146,7 +1145,7 @@ Partial Public Class utilities
                                         nCheckDeg = HorVal
                                         PtCd = 0.0
                                         Call gsbGetCDValue(HorVal, C0Vert, PtCd)
-                                        nCheckDeg = nCheckDeg * 0.0174532925
+                                        nCheckDeg = nCheckDeg * agiRadians
                                         ChkHory2 = PtCd * (RingWidth / MaxCD)
                                         ChkHorx2 = xOrigin + Cos(nCheckDeg) * ChkHory2
                                         ChkHory2 = yOrigin + Sin(nCheckDeg) * ChkHory2

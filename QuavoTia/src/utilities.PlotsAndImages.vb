@@ -204,11 +204,11 @@ Partial Public Class utilities
 
         'build angle lines first, last angle first
         Delta01 = (XEnd04 - XStart02) / 2
-        ' 0.0174532925 converts degrees to radians. Each spoke starts one unit from the centre and
+        ' Each spoke starts one unit from the centre and
         ' runs out to Delta01, the outer ring. The eight angles equal the PlotLCSData zone
         ' boundaries 100, 260, 280, 300, 330, 30, 60 and 80 shifted by -90°. Under the same shift,
         ' the crossing lines sit at 90, 180, 270 and 0/360.
-        Angle = 10 * 0.0174532925
+        Angle = 10 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -216,7 +216,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 170 * 0.0174532925
+        Angle = 170 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -224,7 +224,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 190 * 0.0174532925
+        Angle = 190 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -232,7 +232,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 210 * 0.0174532925
+        Angle = 210 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -240,7 +240,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 240 * 0.0174532925
+        Angle = 240 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -248,7 +248,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 300 * 0.0174532925
+        Angle = 300 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -256,7 +256,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 330 * 0.0174532925
+        Angle = 330 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -264,7 +264,7 @@ Partial Public Class utilities
         Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
-        Angle = 350 * 0.0174532925
+        Angle = 350 * agiRadians
         YEnd01 = CSng(XStart03 + Cos(Angle))
         XEnd01 = CSng(YStart01 + Sin(Angle))
 
@@ -278,7 +278,7 @@ Partial Public Class utilities
             ' the last point meets the first and closes the ring.
             J = 0
             Do
-                Angle = J * 0.0174532925
+                Angle = J * agiRadians
                 Bal1 = CSng((BigDelta * I * Cos(Angle)) + XStart03)
                 Bal2 = CSng((BigDelta * I * Sin(Angle)) + YStart01)
                 If J > 0 Then

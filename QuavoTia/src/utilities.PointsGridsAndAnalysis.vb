@@ -212,12 +212,12 @@ Partial Public Class utilities
         ' A tilt strictly between -90 and 90 aims downward, and an aim height at or above the
         ' luminaire is replaced by 0. The horizontal reach is the drop times tan(tilt). For
         ' example, LumZ 10, AimZ 0 and tilt 30 give 10 × 0.577 = 5.77 along the orient. A negative
-        ' tilt reaches the opposite way. The value 0.0174532925 is π/180.
+        ' tilt reaches the opposite way.
         If lsnTilt < 90 And lsnTilt > -90 Then
             'calculate aimpts on grid with Z greater than tilt/roll
             If ldbAimZ >= ldbLumZ Then ldbAimZ = 0
-            lsnVectorLength = CSng((ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * 0.0174532925))
-            lsnRadians = lsnOrient * 0.0174532925
+            lsnVectorLength = CSng((ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * agiRadians))
+            lsnRadians = lsnOrient * agiRadians
             ldbAimX = gfnRoundSysResOverloadD(ldbLumX + Math.Cos(lsnRadians) * lsnVectorLength)
             ldbAimY = gfnRoundSysResOverloadD(ldbLumY + Math.Sin(lsnRadians) * lsnVectorLength)
 
@@ -228,15 +228,15 @@ Partial Public Class utilities
             ' aim height not above the luminaire becomes twice LumZ. For example, LumZ 10, AimZ 20
             ' and tilt 120 give (-10) × (-1.732) = 17.32 along the orient. A tilt of 180 aims
             ' straight up.
-            lsnVectorLength = CSng((ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * 0.0174532925))
-            lsnRadians = lsnOrient * 0.0174532925
+            lsnVectorLength = CSng((ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * agiRadians))
+            lsnRadians = lsnOrient * agiRadians
             ldbAimX = gfnRoundSysResOverloadD(ldbLumX + Math.Cos(lsnRadians) * lsnVectorLength)
             ldbAimY = gfnRoundSysResOverloadD(ldbLumY + Math.Sin(lsnRadians) * lsnVectorLength)
 
         Else
             'make aim pt same Z & length as mtr template
             'Tilt is either 90 or 270 or -90 or -270
-            lsnRadians = lsnOrient * 0.0174532925
+            lsnRadians = lsnOrient * agiRadians
             ' Every remaining tilt lands here: exactly ±90, and anything at or beyond ±270. The
             ' aim point keeps the luminaire's height and lies VectorLength along the orient. With
             ' the default VectorLength of 0 it coincides with the luminaire.

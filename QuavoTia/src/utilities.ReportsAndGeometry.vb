@@ -241,8 +241,7 @@ Partial Public Class utilities
                 ' 10, actY4 = Y3 - 5.77.
                 Diff = Abs(actX4 - x3)
                 actX4 = x3 - Diff
-                ' 0.0174532925 is pi/180 and converts degrees to radians for Tan, Sin and Cos.
-                actY4 = Y3 - Tan(BaselineOrient * 0.0174532925) * Diff
+                actY4 = Y3 - Tan(BaselineOrient * agiRadians) * Diff
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
@@ -265,7 +264,7 @@ Partial Public Class utilities
             Case 45 To 90
 
                 DiffPerp = Abs(actY4 - Y3)
-                actX4 = x3 - DiffPerp / Tan(BaselineOrient * 0.0174532925)
+                actX4 = x3 - DiffPerp / Tan(BaselineOrient * agiRadians)
                 actY4 = Y3 - DiffPerp
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
@@ -285,7 +284,7 @@ Partial Public Class utilities
             Case 90 To 135
 
                 DiffPerp = Abs(actY4 - Y3)
-                actX4 = x3 + DiffPerp * Tan((BaselineOrient - 90) * 0.0174532925)
+                actX4 = x3 + DiffPerp * Tan((BaselineOrient - 90) * agiRadians)
                 actY4 = Y3 - DiffPerp
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
@@ -306,7 +305,7 @@ Partial Public Class utilities
 
                 Diff = Abs(actX4 - x3)
                 actX4 = x3 + Diff
-                actY4 = Y3 - Diff / Tan((BaselineOrient - 90) * 0.0174532925)
+                actY4 = Y3 - Diff / Tan((BaselineOrient - 90) * agiRadians)
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
@@ -326,7 +325,7 @@ Partial Public Class utilities
 
                 Diff = Abs(actX4 - x3)
                 actX4 = x3 + Diff
-                actY4 = Y3 + Diff * Tan((BaselineOrient - 180) * 0.0174532925)
+                actY4 = Y3 + Diff * Tan((BaselineOrient - 180) * agiRadians)
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
@@ -346,7 +345,7 @@ Partial Public Class utilities
             Case 225 To 270
 
                 DiffPerp = Abs(actY4 - Y3)
-                actX4 = x3 + DiffPerp / Tan((BaselineOrient - 180) * 0.0174532925)
+                actX4 = x3 + DiffPerp / Tan((BaselineOrient - 180) * agiRadians)
                 actY4 = Y3 + DiffPerp
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
@@ -366,7 +365,7 @@ Partial Public Class utilities
             Case 270 To 315
 
                 DiffPerp = Abs(actY4 - Y3)
-                actX4 = x3 - DiffPerp * Tan((BaselineOrient - 270) * 0.0174532925)
+                actX4 = x3 - DiffPerp * Tan((BaselineOrient - 270) * agiRadians)
                 actY4 = Y3 + DiffPerp
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
@@ -387,7 +386,7 @@ Partial Public Class utilities
 
                 Diff = Abs(actX4 - x3)
                 actX4 = x3 - Diff
-                actY4 = Y3 + Diff / Tan((BaselineOrient - 270) * 0.0174532925)
+                actY4 = Y3 + Diff / Tan((BaselineOrient - 270) * agiRadians)
                 actZ4 = z3
                 'Call the tilt routine to get the double checked X2 tilt and orientation values
                 If z3 = z2 Then
@@ -541,9 +540,9 @@ Partial Public Class utilities
                     ' from corner 2 to corner 3. That gives how far corner 3 reaches past corner 2
                     ' along the baseline. A distance of 10 at 30° gives 8.66, and with
                     ' BaselineOrient 30, corner 2 moves by DX 7.5 and DY 4.33.
-                    DistPerp = DistFromXL32 * Sin((90 - DiffBase327) * 0.0174532925)
-                    DX = DistPerp * Cos(BaselineOrient * 0.0174532925)
-                    DY = DistPerp * Sin(BaselineOrient * 0.0174532925)
+                    DistPerp = DistFromXL32 * Sin((90 - DiffBase327) * agiRadians)
+                    DX = DistPerp * Cos(BaselineOrient * agiRadians)
+                    DY = DistPerp * Sin(BaselineOrient * agiRadians)
                     X2 = X2 + DX
                     Y2 = Y2 + DY
                     actX3 = x3
@@ -559,9 +558,9 @@ Partial Public Class utilities
                     ' negative, which moves corner 1 back against the baseline. For example,
                     ' DiffBase4147 of 120 becomes 240, and Sin(-150°) = -0.5, so a distance of 10
                     ' moves corner 1 back 5 units.
-                    DistPerp = LX41Orient * Sin((90 - DiffBase4147) * 0.0174532925)
-                    DX = DistPerp * Cos(BaselineOrient * 0.0174532925)
-                    DY = DistPerp * Sin(BaselineOrient * 0.0174532925)
+                    DistPerp = LX41Orient * Sin((90 - DiffBase4147) * agiRadians)
+                    DX = DistPerp * Cos(BaselineOrient * agiRadians)
+                    DY = DistPerp * Sin(BaselineOrient * agiRadians)
                     X1 = X1 + DX
                     Y1 = Y1 + DY
 
@@ -573,26 +572,26 @@ Partial Public Class utilities
                     ' corner 1. Corners 3 and 4 are corners 2 and 1 shifted by this offset along
                     ' (-Sin, Cos). With BaselineOrient 0, LZ32 10 and a difference of 90°, both
                     ' corners move 10 up in Y.
-                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * 0.0174532925)
-                    actX3 = X2 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY3 = Y2 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * agiRadians)
+                    actX3 = X2 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY3 = Y2 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ3 = z3
 
-                    actX4 = X1 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY4 = Y1 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    actX4 = X1 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY4 = Y1 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ4 = z3
 
                 End If
                 If GridperpStart = False Then
                     'Call the tilt routine to get the double checked X2 tilt and orientation values
                     Call CalcOrientTilt(X1, Y1, Z1, x3, Y3, Z1, LY32Orient, Tilt32, LZTilt32, LZ32, False)
-                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * 0.0174532925)
-                    actX3 = X2 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY3 = Y2 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * agiRadians)
+                    actX3 = X2 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY3 = Y2 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ3 = z3
 
-                    actX4 = X1 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY4 = Y1 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    actX4 = X1 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY4 = Y1 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ4 = z3
                 End If
 
@@ -619,9 +618,9 @@ Partial Public Class utilities
                     If DiffBase327 > 90 Then
                         DiffBase327 = 360 - DiffBase327
                     End If
-                    DistPerp = DistFromXL32 * Sin((90 - DiffBase327) * 0.0174532925)
-                    DX = DistPerp * Cos(BaselineOrient * 0.0174532925)
-                    DY = DistPerp * Sin(BaselineOrient * 0.0174532925)
+                    DistPerp = DistFromXL32 * Sin((90 - DiffBase327) * agiRadians)
+                    DX = DistPerp * Cos(BaselineOrient * agiRadians)
+                    DY = DistPerp * Sin(BaselineOrient * agiRadians)
                     X2 = X2 + DX
                     Y2 = Y2 + DY
                     actX3 = x3
@@ -633,34 +632,34 @@ Partial Public Class utilities
                     If DiffBase4147 > 90 Then
                         DiffBase4147 = 360 - DiffBase4147
                     End If
-                    DistPerp = LX41Orient * Sin((90 - DiffBase4147) * 0.0174532925)
-                    DX = DistPerp * Cos(BaselineOrient * 0.0174532925)
-                    DY = DistPerp * Sin(BaselineOrient * 0.0174532925)
+                    DistPerp = LX41Orient * Sin((90 - DiffBase4147) * agiRadians)
+                    DX = DistPerp * Cos(BaselineOrient * agiRadians)
+                    DY = DistPerp * Sin(BaselineOrient * agiRadians)
                     X1 = X1 + DX
                     Y1 = Y1 + DY
 
                     Call CalcOrientTilt(X1, Y1, Z1, x3, Y3, Z1, LY32Orient, Tilt32, LZTilt32, LZ32, False)
 
-                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * 0.0174532925)
-                    actX3 = X2 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY3 = Y2 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * agiRadians)
+                    actX3 = X2 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY3 = Y2 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ3 = z3
 
-                    actX4 = X1 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY4 = Y1 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    actX4 = X1 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY4 = Y1 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ4 = z3
 
                 End If
                 If GridperpStart = False Then
                     'Call the tilt routine to get the double checked X2 tilt and orientation values
                     Call CalcOrientTilt(X1, Y1, Z1, x3, Y3, Z1, LY32Orient, Tilt32, LZTilt32, LZ32, False)
-                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * 0.0174532925)
-                    actX3 = X2 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY3 = Y2 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    DYLZ32 = LZ32 * Sin((LY32Orient - BaselineOrient) * agiRadians)
+                    actX3 = X2 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY3 = Y2 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ3 = z3
 
-                    actX4 = X1 - Sin(BaselineOrient * 0.0174532925) * DYLZ32
-                    actY4 = Y1 + Cos(BaselineOrient * 0.0174532925) * DYLZ32
+                    actX4 = X1 - Sin(BaselineOrient * agiRadians) * DYLZ32
+                    actY4 = Y1 + Cos(BaselineOrient * agiRadians) * DYLZ32
                     actZ4 = z3
                 End If
 
@@ -788,14 +787,14 @@ Partial Public Class utilities
 		For lintAngle1 = 1 To 3
 			
 			lsnAngle1 = lsnAngles1(lintAngle1)
-			ldbCos1 = Cos(lsnAngle1 * 0.0174532925)
-			ldbSin1 = Sin(lsnAngle1 * 0.0174532925)
+			ldbCos1 = Cos(lsnAngle1 * agiRadians)
+			ldbSin1 = Sin(lsnAngle1 * agiRadians)
 			
 			For lintAngle2 = 1 To 5
 				
 				lsnAngle2 = lsnAngles(lintAngle2)
-				ldbCos2 = Cos(lsnAngle2 * 0.0174532925)
-				ldbSin2 = Sin(lsnAngle2 * 0.0174532925)
+				ldbCos2 = Cos(lsnAngle2 * agiRadians)
+				ldbSin2 = Sin(lsnAngle2 * agiRadians)
 				
 				' Types 0 and 1 have no area formula, so lsnArea stays 0 and their entries stay 0.
 				' For a square face of 24 by 24 at 45°, the area is 576 * 0.7071 = 407.3.
@@ -812,26 +811,26 @@ Partial Public Class utilities
 					Case 4
 						'Vertical Circle Disk
 						lsnRadius = (lsnH / 2)
-						lsnArea = 3.141592654 * (lsnRadius * lsnRadius) * ldbCos2
+						lsnArea = agiPI * (lsnRadius * lsnRadius) * ldbCos2
 					Case 6
 						lsnRadius = (lsnH / 2)
-						lsnArea = 3.141592654 * (lsnRadius * lsnRadius)
+						lsnArea = agiPI * (lsnRadius * lsnRadius)
 					Case 5
 						lsnRadius = (lsnH / 2)
-						lsnArea = 3.141592654 * (lsnRadius * lsnRadius) * ldbCos2 + 2 * lsnRadius * lsnD * ldbSin2
+						lsnArea = agiPI * (lsnRadius * lsnRadius) * ldbCos2 + 2 * lsnRadius * lsnD * ldbSin2
 					Case 7, 8
 						'Vertical Circle Cylinder
 						lsnRadius = (lsnD / 2)
-						lsnArea = 2 * lsnRadius * lsnV * ldbSin1 + 3.141592654 * (lsnRadius * lsnRadius) * ldbSin2 * ldbCos1
+						lsnArea = 2 * lsnRadius * lsnV * ldbSin1 + agiPI * (lsnRadius * lsnRadius) * ldbSin2 * ldbCos1
 					Case 10
 						lsnRadius = (lsnD / 2)
-						lsnArea = 2 * lsnRadius * lsnH * ldbCos1 + 3.141592654 * (lsnRadius * lsnRadius) * ldbSin2 * ldbSin1
+						lsnArea = 2 * lsnRadius * lsnH * ldbCos1 + agiPI * (lsnRadius * lsnRadius) * ldbSin2 * ldbSin1
 					Case 11
 						'Vertical Half Cylinder
-						lsnArea = 3.141592654 * lsnV * lsnH * ldbCos2 + lsnV * lsnD * ldbSin2
+						lsnArea = agiPI * lsnV * lsnH * ldbCos2 + lsnV * lsnD * ldbSin2
 					Case 12
 						'Vertical Cylinder with Dome
-						lsnArea = 3.141592654 * lsnV * lsnH
+						lsnArea = agiPI * lsnV * lsnH
 				End Select
 				
 				' A zero area, such as the cylinder at angle 0 where Sin1 is 0, leaves the entry

@@ -407,13 +407,13 @@ Partial Public Class utilities
                 ' find real orientation difference between orient 2-3 and baseline orientation
                 sngAngle = OrientVal - BaselineOrient
                 'find distance of offset
-                sngDiffX = sngLineLen * Sin(sngAngle * 0.0174532925)
+                sngDiffX = sngLineLen * Sin(sngAngle * agiRadians)
                 'find new x3 & y3 values
-                actX3 = X2 - Sin(BaselineOrient * 0.0174532925) * sngDiffX
-                actY3 = Y2 + Cos(BaselineOrient * 0.0174532925) * sngDiffX
+                actX3 = X2 - Sin(BaselineOrient * agiRadians) * sngDiffX
+                actY3 = Y2 + Cos(BaselineOrient * agiRadians) * sngDiffX
                 actZ3 = z3
-                actX4 = X1 - Sin(BaselineOrient * 0.0174532925) * sngDiffX
-                actY4 = Y1 + Cos(BaselineOrient * 0.0174532925) * sngDiffX
+                actX4 = X1 - Sin(BaselineOrient * agiRadians) * sngDiffX
+                actY4 = Y1 + Cos(BaselineOrient * agiRadians) * sngDiffX
                 actZ4 = z3
                 If sngDiffX > 0 Then
                     Direction = 1
@@ -443,7 +443,7 @@ Partial Public Class utilities
             ElseIf MirY1 = MirY2 Then
                 MirorAngle = 0
             Else
-                MirorAngle = CSng(Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * 57.2957795131)
+                MirorAngle = CSng(Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * agiDegrees)
             End If
             ' This folds the mirror angle into 0 to 180 degrees, so each line has one angle
             ' whatever the order of its endpoints.
@@ -622,7 +622,7 @@ Partial Public Class utilities
         ElseIf MirY1 = MirY2 Then
             MirorAngle = 0
         Else
-            MirorAngle = CSng(Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * 57.2957795131)
+            MirorAngle = CSng(Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * agiDegrees)
         End If
         If MirorAngle < 0 Then
             MirorAngle = MirorAngle + 180
