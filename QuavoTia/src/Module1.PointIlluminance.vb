@@ -58,9 +58,9 @@ Partial Module Module1
         Dim dbX_y_z() As Double
         Dim dbZ_a() As Double
         Dim dbY_b() As Double
-        Dim Citxptcy As Double
-        Dim Citxptcz As Double
-        Dim Citxptcx As Double
+        Dim PointY As Double
+        Dim PointZ As Double
+        Dim PointX As Double
 
         Dim nStepX0() As Single
         Dim NumbCntX As Short
@@ -80,7 +80,6 @@ Partial Module Module1
         Dim nBanksh As Short
         Dim nBanksv As Short
         Dim nAngStp As Single
-        Dim Kounter As Single
 
         ' Finds the most decimal places shown by any source value, capped at 7, so converted
         ' values are rounded to the same precision at the end. Example: 12.5 and 3.125 give 3.
@@ -163,7 +162,6 @@ Partial Module Module1
         Next 'j
 
 
-        Kounter = 0
         '******************************************************************************************
         '                         Create Angle Range for the Photo File                               *
         '******************************************************************************************
@@ -313,9 +311,9 @@ Partial Module Module1
 
         For cntr = 1 To N
 
-            Citxptcx = dbY_b(cntr)
-            Citxptcy = dbZ_a(cntr)
-            Citxptcz = dbX_y_z(cntr)
+            PointX = dbY_b(cntr)
+            PointY = dbZ_a(cntr)
+            PointZ = dbX_y_z(cntr)
 
             Dim CalcPtnTilth As Single
             Dim CalcPtnTiltv As Single
@@ -326,10 +324,10 @@ Partial Module Module1
             ' The third value doubles as a flag. 0 aims straight down (orient 0, tilt 0), 2 aims
             ' at tilt 180, and anything else passes -99 for both, the non-directional marker used
             ' by the point routines.
-            If Citxptcz = 0 Then
+            If PointZ = 0 Then
                 CalcPtnTilth = 0
                 CalcPtnTiltv = 0
-            ElseIf Citxptcz = 2 Then
+            ElseIf PointZ = 2 Then
                 CalcPtnTilth = 0
                 CalcPtnTiltv = 180
             Else
@@ -343,7 +341,7 @@ Partial Module Module1
             dbIntensity = 0
             Revtilt = False
             RevTiltOld = False
-            gfnCalcPtxPt(Citxptcx, Citxptcy, Citxptcz, CalcPtnTilth, CalcPtnTiltv, _
+            gfnCalcPtxPt(PointX, PointY, PointZ, CalcPtnTilth, CalcPtnTiltv, _
                               dbIntensity, Revtilt, RevTiltOld)
             dbCandelaNew(cntr) = dbCandelaNew(cntr) + dbIntensity
         Next

@@ -409,7 +409,7 @@ DoneCD2:
         Dim fPtOffs As Single
 
         Dim x10, x11, y10, y11, z10, z11 As New Double
-        Dim tilria As Single
+        Dim SpcTb As Single
 
         NumSegs = UBound(LineX, 2)
         ' LineX(LineIndex, i) holds the start of segment i and LineX2 its end; segments run from 1
@@ -452,10 +452,10 @@ DoneCD2:
 
             AvgSpacing = ArrayValue
             fPtOffs = FirstPtOffset
-            HD = -1 : tilria = 1
+            HD = -1 : SpcTb = 1
             TL = True : V3Ang = False
 
-            Call gsbCalcGridCoordsCentered(VertexCoords, VertexHeadings, VertexTilts, AvgSpacing, tilria, TL, V3Ang, fPtOffs, HD)
+            Call gsbCalcGridCoordsCentered(VertexCoords, VertexHeadings, VertexTilts, AvgSpacing, SpcTb, TL, V3Ang, fPtOffs, HD)
             ' The gap from the first segment's start to the coordinates left in the three vertex
             ' arrays becomes the offset. It is written back to the caller through ByRef.
             FirstPtOffset = Math.Sqrt(((VertexCoords(1) - X1) * (VertexCoords(1) - X1)) + ((VertexHeadings(1) - Y1) * (VertexHeadings(1) - Y1)) + ((VertexTilts(1) - Z1) * (VertexTilts(1) - Z1)))

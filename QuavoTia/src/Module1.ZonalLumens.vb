@@ -12,7 +12,7 @@ Partial Module Module1
 
     ''' <summary>
     ''' Leaves all three criteria at 0 unless TotalPercentDown is at least 0.6, the same bound at
-    ''' which gsbCalcZonalLumens2 starts calling a fixture Semi-Direct. Otherwise the value sampled
+    ''' which gsbCalcZonalLumens starts calling a fixture Semi-Direct. Otherwise the value sampled
     ''' at the origin with location (0, 0, 1) is the reference, and each criterion steps outward
     ''' until the samples fall to the share of it stated below.
     ''' </summary>
@@ -135,29 +135,29 @@ Partial Module Module1
     ''' first.
     ''' </summary>
     Public Sub gsbCalcZonalLumensRoad(ByRef CUHS() As Single, ByRef CUSS() As Single, ByRef CUIncr() As Single, ByRef TotalLumensSSDown As Single, ByRef TotalLumensSSUp As Single, ByRef TotalLumensHSDown As Single, ByRef TotalLumensHSUp As Single)
-        Dim football As Single
+        Dim SymmetryDivisor As Single
         Dim ignore180 As Boolean
 
         '*********************THIS ROUTINE IS FOR ROADWAY CALCULATIONS
         '*****************************************************************************************************
         '*****************DETERMINE IF 180 PLANE IS SUPPLIED**************************************************
         If ginNumberofHorAngles = 1 Then
-            ' football divides every zone's lumens. It is 2 for one plane or a 0-90 set, 1 for
+            ' SymmetryDivisor divides every zone's lumens. It is 2 for one plane or a 0-90 set, 1 for
             ' sets from 0 ending anywhere else, and 1.333 when the first plane is not 0. ignore180
             ' sends each zone to both sides' totals.
-            football = 2 : ignore180 = True
+            SymmetryDivisor = 2 : ignore180 = True
         ElseIf gsnHorAngles(1) = 0 Then
             If gsnHorAngles(ginNumberofHorAngles) = 90 Then
-                football = 2 : ignore180 = True
+                SymmetryDivisor = 2 : ignore180 = True
             ElseIf gsnHorAngles(ginNumberofHorAngles) = 180 Then
-                football = 1 : ignore180 = False
+                SymmetryDivisor = 1 : ignore180 = False
             Else
                 '****************NOT SUPPLIED BUT WE ASSUME SYMMETRICAL
-                football = 1 : ignore180 = False
+                SymmetryDivisor = 1 : ignore180 = False
             End If
         Else
             '**************IS NOT SUPPLIED, BUT ALL THE OTHER PLANES ARE 360 PLANES
-            football = 1.333 : ignore180 = True
+            SymmetryDivisor = 1.333 : ignore180 = True
         End If
         '************************************************************************************************************
         Dim RectDistance As Double
@@ -176,7 +176,7 @@ Partial Module Module1
                 ' run either way. Example: 0 to 5 degrees gives 2π(1 - 0.99619) = 0.0239 sr.
                 RectDistance = Math.Abs(2 * agiPI * (Math.Cos(gsnVertAngles(i + 1) * agiRadians) - Math.Cos(gsnVertAngles(i) * agiRadians)))
                 AverageLum = (gdbCandela(1, i) + gdbCandela(1, i + 1)) / 2
-                LumensThisZone = RectDistance * AverageLum / football
+                LumensThisZone = RectDistance * AverageLum / SymmetryDivisor
                 If gsnVertAngles(i + 1) <= 90 Then
                     TotalLumensSSDown = TotalLumensSSDown + LumensThisZone
                     TotalLumensHSDown = TotalLumensHSDown + LumensThisZone
@@ -197,7 +197,7 @@ Partial Module Module1
                     ' planes 0 and 22.5 with a last angle of 180 divide it by 8.
                     RectDistance = RectDistance / (gsnHorAngles(ginNumberofHorAngles) / (gsnHorAngles(aa + 1) - gsnHorAngles(aa)))
                     AverageLum = (gdbCandela(aa, i) + gdbCandela(aa, i + 1) + gdbCandela(aa + 1, i) + gdbCandela(aa + 1, i + 1)) / 4
-                    LumensThisZone = RectDistance * AverageLum / football
+                    LumensThisZone = RectDistance * AverageLum / SymmetryDivisor
                     If ignore180 Then
                         'Do the standard stuff
                         If gsnVertAngles(i + 1) <= 90 Then
@@ -233,41 +233,41 @@ Partial Module Module1
         End If
         Dim h As String
         Dim k As String
-        Dim gsnNumVertAngles As Integer
-        Dim gsnNumHorAngles As Integer
+        Dim lnNumVertAngles As Integer
+        Dim lnNumHorAngles As Integer
         Dim fsnLenVertAngles() As Single
         Dim fsnLenHorAngles() As Single
         Dim dbCandelaPerLumen(,) As Double
-        Dim Gansky As Short
-        ' football and ignore180 are set again here for the CU pass. A single plane or a 0-90 set
+        Dim ConvertType As Short
+        ' SymmetryDivisor and ignore180 are set again here for the CU pass. A single plane or a 0-90 set
         ' goes through gsbConvertPhotoFileTemp with 0-180 grids in steps of 5. A set starting at
         ' 90 uses 0-360 and 0-180.
         If ginNumberofHorAngles = 1 Or gsnHorAngles(ginNumberofHorAngles) = 90 Then
 
             'Make sure it's an 180 plane file for results to be right
 
-            football = 1 : ignore180 = False : h = "0,180,5" : k = "0,180,5"
-            Gansky = 0
-            Call gsbConvertPhotoFileTemp(h, k, Gansky, gsnNumVertAngles, gsnNumHorAngles, fsnLenVertAngles, fsnLenHorAngles, dbCandelaPerLumen)
+            SymmetryDivisor = 1 : ignore180 = False : h = "0,180,5" : k = "0,180,5"
+            ConvertType = 0
+            Call gsbConvertPhotoFileTemp(h, k, ConvertType, lnNumVertAngles, lnNumHorAngles, fsnLenVertAngles, fsnLenHorAngles, dbCandelaPerLumen)
         ElseIf gsnHorAngles(1) = 90 Then
 
-            football = 2 : ignore180 = True : h = "0,360,5" : k = "0,180,5"
-            Gansky = 0
-            Call gsbConvertPhotoFileTemp(h, k, Gansky, gsnNumVertAngles, gsnNumHorAngles, fsnLenVertAngles, fsnLenHorAngles, dbCandelaPerLumen)
+            SymmetryDivisor = 2 : ignore180 = True : h = "0,360,5" : k = "0,180,5"
+            ConvertType = 0
+            Call gsbConvertPhotoFileTemp(h, k, ConvertType, lnNumVertAngles, lnNumHorAngles, fsnLenVertAngles, fsnLenHorAngles, dbCandelaPerLumen)
 
         Else
             ' Any other set is copied unchanged, so the CU pass reads a single layout indexed from
             ' 1.
-            gsnNumVertAngles = ginNumberofVertAngles
-            gsnNumHorAngles = ginNumberofHorAngles
-            ReDim fsnLenVertAngles(gsnNumVertAngles)
-            ReDim fsnLenHorAngles(gsnNumHorAngles)
-            ReDim dbCandelaPerLumen(gsnNumHorAngles, gsnNumVertAngles)
+            lnNumVertAngles = ginNumberofVertAngles
+            lnNumHorAngles = ginNumberofHorAngles
+            ReDim fsnLenVertAngles(lnNumVertAngles)
+            ReDim fsnLenHorAngles(lnNumHorAngles)
+            ReDim dbCandelaPerLumen(lnNumHorAngles, lnNumVertAngles)
             Dim c As Integer
             Dim R As Integer
-            For c = 1 To gsnNumHorAngles
+            For c = 1 To lnNumHorAngles
                 fsnLenHorAngles(c) = gsnHorAngles(c)
-                For R = 1 To gsnNumVertAngles
+                For R = 1 To lnNumVertAngles
                     fsnLenVertAngles(R) = gsnVertAngles(R)
                     dbCandelaPerLumen(c, R) = gdbCandela(c, R)
 
@@ -278,62 +278,62 @@ Partial Module Module1
 
         TotalLumensTest = gsnTotalLumens
 
-        Dim ginilumenzone As Short
-        Dim gintheta As Integer
-        Dim gintvert As Integer
+        Dim lnLumenZone As Short
+        Dim lnTheta As Integer
+        Dim lnVert As Integer
         ' Element 0 of CUIncr is not used. CUHS and CUSS are never cleared, so they hold what the
         ' caller passed plus these sums.
-        For ginilumenzone = 1 To UBound(CUIncr)
-            For gintheta = 1 To gsnNumHorAngles - 1
-                For gintvert = 1 To gsnNumVertAngles - 1
-                    RectDistance = Math.Abs(2 * agiPI * (Math.Cos(fsnLenVertAngles(gintvert + 1) * agiRadians) - Math.Cos(fsnLenVertAngles(gintvert) * agiRadians)))
-                    RectDistance = RectDistance / (fsnLenHorAngles(gsnNumHorAngles) / (fsnLenHorAngles(gintheta + 1) - fsnLenHorAngles(gintheta)))
+        For lnLumenZone = 1 To UBound(CUIncr)
+            For lnTheta = 1 To lnNumHorAngles - 1
+                For lnVert = 1 To lnNumVertAngles - 1
+                    RectDistance = Math.Abs(2 * agiPI * (Math.Cos(fsnLenVertAngles(lnVert + 1) * agiRadians) - Math.Cos(fsnLenVertAngles(lnVert) * agiRadians)))
+                    RectDistance = RectDistance / (fsnLenHorAngles(lnNumHorAngles) / (fsnLenHorAngles(lnTheta + 1) - fsnLenHorAngles(lnTheta)))
                     'Get the average intensity for this zone
-                    AverageLum = (dbCandelaPerLumen(gintheta, gintvert) + dbCandelaPerLumen(gintheta, gintvert + 1) + dbCandelaPerLumen(gintheta + 1, gintvert) + dbCandelaPerLumen(gintheta + 1, gintvert + 1)) / 4
+                    AverageLum = (dbCandelaPerLumen(lnTheta, lnVert) + dbCandelaPerLumen(lnTheta, lnVert + 1) + dbCandelaPerLumen(lnTheta + 1, lnVert) + dbCandelaPerLumen(lnTheta + 1, lnVert + 1)) / 4
                     'Figure up lumens in this zone at axial spot
-                    LumensThisZone = RectDistance * AverageLum / football
+                    LumensThisZone = RectDistance * AverageLum / SymmetryDivisor
                     Dim phiangle As Single 'Holds this arc angle in degrees
                     ' phiangle = atan(CUIncr / cos(mid horizontal angle)) in degrees. With CUIncr
                     ' 1, a mid-plane of 0 gives 45 and one of 60 gives 63.43. Abs keeps planes
                     ' between 90 and 270, where the cosine is negative, on the same scale, so 120
                     ' also gives 63.43.
-                    phiangle = Math.Abs(Math.Atan(CUIncr(ginilumenzone) / Math.Cos(((fsnLenHorAngles(gintheta) * agiRadians) + (fsnLenHorAngles(gintheta + 1) * agiRadians)) / 2)) * agiDegrees)
+                    phiangle = Math.Abs(Math.Atan(CUIncr(lnLumenZone) / Math.Cos(((fsnLenHorAngles(lnTheta) * agiRadians) + (fsnLenHorAngles(lnTheta + 1) * agiRadians)) / 2)) * agiDegrees)
                     If ignore180 Then
                         'Do the standard stuff
-                        If (fsnLenVertAngles(gintvert) + fsnLenVertAngles(gintvert + 1)) / 2 <= phiangle Then
+                        If (fsnLenVertAngles(lnVert) + fsnLenVertAngles(lnVert + 1)) / 2 <= phiangle Then
                             ' A zone counts for this increment when its mid vertical angle is at
                             ' or below phiangle. Results are fractions of gsnTotalLumens, which
                             ' must be non-zero.
-                            CUHS(ginilumenzone) = CUHS(ginilumenzone) + LumensThisZone / TotalLumensTest
-                            CUSS(ginilumenzone) = CUSS(ginilumenzone) + LumensThisZone / TotalLumensTest
+                            CUHS(lnLumenZone) = CUHS(lnLumenZone) + LumensThisZone / TotalLumensTest
+                            CUSS(lnLumenZone) = CUSS(lnLumenZone) + LumensThisZone / TotalLumensTest
                         End If
                     Else
-                        If fsnLenHorAngles(gintheta + 1) <= 90 Or fsnLenHorAngles(gintheta) >= 270 Then
+                        If fsnLenHorAngles(lnTheta + 1) <= 90 Or fsnLenHorAngles(lnTheta) >= 270 Then
                             '************SAME SIDE OF ROAD - SINGLE SIDE******************
-                            If (fsnLenVertAngles(gintvert) + fsnLenVertAngles(gintvert + 1)) / 2 <= phiangle Then
-                                CUSS(ginilumenzone) = CUSS(ginilumenzone) + LumensThisZone / TotalLumensTest
+                            If (fsnLenVertAngles(lnVert) + fsnLenVertAngles(lnVert + 1)) / 2 <= phiangle Then
+                                CUSS(lnLumenZone) = CUSS(lnLumenZone) + LumensThisZone / TotalLumensTest
                             End If
                         Else
                             '*****OPPOSITE SIDES OF THE ROAD - BOTH HALF BEAMS ARE DELIVERED***
-                            If (fsnLenVertAngles(gintvert) + fsnLenVertAngles(gintvert + 1)) / 2 <= phiangle Then
-                                CUHS(ginilumenzone) = CUHS(ginilumenzone) + LumensThisZone / TotalLumensTest
+                            If (fsnLenVertAngles(lnVert) + fsnLenVertAngles(lnVert + 1)) / 2 <= phiangle Then
+                                CUHS(lnLumenZone) = CUHS(lnLumenZone) + LumensThisZone / TotalLumensTest
                             End If
 
                         End If
                     End If
 
 
-                Next gintvert
-            Next gintheta
+                Next lnVert
+            Next lnTheta
         Next
 
     End Sub
 
     '*************END ROAD ROUTINE *********************************************************
-    Public Sub gsbCalcZonalLumens2(ByRef RCR As Single, ByRef PercentUp As Single, ByRef PercentDown As Single, ByRef TotalPercentDown As Single, ByRef DirectRatio As Double, ByRef LumensZone() As Single, ByRef CIEType As String, ByRef TotalLumens As Single)
+    Public Sub gsbCalcZonalLumens(ByRef RCR As Single, ByRef PercentUp As Single, ByRef PercentDown As Single, ByRef TotalPercentDown As Single, ByRef DirectRatio As Double, ByRef LumensZone() As Single, ByRef CIEType As String, ByRef TotalLumens As Single)
         Dim i As Integer
         Dim lumenzone As Short
-        Dim gintvert As Integer
+        Dim lnVert As Integer
         Dim AverageLum As Double
         Dim LumensThisZone As Single
         Dim RectDistance As Double
@@ -358,24 +358,24 @@ Partial Module Module1
         TotalDownRCR(8) = 0.64 : DirectK(8) = 1.25
         TotalDownRCR(9) = 2.1 : DirectK(9) = 0.8
         '***********************************************************************
-        Dim football As Single
-        ' football is 1 in every case except a set not starting at 0, where dividing by 0.6667
+        Dim SymmetryDivisor As Single
+        ' SymmetryDivisor is 1 in every case except a set not starting at 0, where dividing by 0.6667
         ' raises each zone by half.
         If ginNumberofHorAngles = 1 Then
-            football = 1
+            SymmetryDivisor = 1
         ElseIf gsnHorAngles(1) = 0 Then
             If gsnHorAngles(ginNumberofHorAngles) = 90 Then
 
-                football = 1
+                SymmetryDivisor = 1
             ElseIf gsnHorAngles(ginNumberofHorAngles) = 180 Then
-                football = 1
+                SymmetryDivisor = 1
             Else
                 '****************NOT SUPPLIED BUT WE ASSUME SYMMETRICAL
-                football = 1
+                SymmetryDivisor = 1
             End If
         Else
             '**************IS NOT SUPPLIED, BUT ALL THE OTHER PLANES ARE 360 PLANES
-            football = 0.6667
+            SymmetryDivisor = 0.6667
         End If
         '***********************************************************************
         Dim InZoneLumens(9) As Single
@@ -390,7 +390,7 @@ Partial Module Module1
             For i = 1 To ginNumberofVertAngles - 1  'Loop vertically thru each zone
                 RectDistance = Math.Abs(2 * agiPI * (Math.Cos(gsnVertAngles(i + 1) * agiRadians) - Math.Cos(gsnVertAngles(i) * agiRadians)))
                 AverageLum = (gdbCandela(1, i) + gdbCandela(1, i + 1)) / 2
-                LumensThisZone = RectDistance * AverageLum / football
+                LumensThisZone = RectDistance * AverageLum / SymmetryDivisor
                 If gsnVertAngles(i + 1) <= 90 Then
                     TotalLumensDown = TotalLumensDown + LumensThisZone
                     ' The zone is picked by the band's upper angle, so a band from 5 to 15 lands
@@ -430,14 +430,14 @@ Partial Module Module1
             Dim aa As Integer
 
             For aa = 1 To ginNumberofHorAngles - 1
-                For gintvert = 1 To ginNumberofVertAngles - 1  'Loop vertically thru each zone
-                    RectDistance = Math.Abs(2 * agiPI * (Math.Cos(gsnVertAngles(gintvert + 1) * agiRadians) - Math.Cos(gsnVertAngles(gintvert) * agiRadians)))
+                For lnVert = 1 To ginNumberofVertAngles - 1  'Loop vertically thru each zone
+                    RectDistance = Math.Abs(2 * agiPI * (Math.Cos(gsnVertAngles(lnVert + 1) * agiRadians) - Math.Cos(gsnVertAngles(lnVert) * agiRadians)))
                     RectDistance = RectDistance / (gsnHorAngles(ginNumberofHorAngles) / (gsnHorAngles(aa + 1) - gsnHorAngles(aa)))
-                    AverageLum = (gdbCandela(aa, gintvert) + gdbCandela(aa, gintvert + 1) + gdbCandela(aa + 1, gintvert) + gdbCandela(aa + 1, gintvert + 1)) / 4
-                    LumensThisZone = RectDistance * AverageLum / football
-                    If gsnVertAngles(gintvert + 1) <= 90 Then
+                    AverageLum = (gdbCandela(aa, lnVert) + gdbCandela(aa, lnVert + 1) + gdbCandela(aa + 1, lnVert) + gdbCandela(aa + 1, lnVert + 1)) / 4
+                    LumensThisZone = RectDistance * AverageLum / SymmetryDivisor
+                    If gsnVertAngles(lnVert + 1) <= 90 Then
                         TotalLumensDown = TotalLumensDown + LumensThisZone
-                        Select Case gsnVertAngles(gintvert + 1)
+                        Select Case gsnVertAngles(lnVert + 1)
                             Case Is <= 10 : lumenzone = 1
                             Case Is <= 20 : lumenzone = 2
                             Case Is <= 30 : lumenzone = 3
@@ -452,7 +452,7 @@ Partial Module Module1
                         InZoneLumens(lumenzone) = InZoneLumens(lumenzone) + LumensThisZone
                     Else
                         TotalLumensUp = TotalLumensUp + LumensThisZone
-                        Select Case gsnVertAngles(gintvert + 1)
+                        Select Case gsnVertAngles(lnVert + 1)
                             Case Is <= 100 : lumenzone = 10
                             Case Is <= 110 : lumenzone = 11
                             Case Is <= 120 : lumenzone = 12
@@ -466,7 +466,7 @@ Partial Module Module1
                         LumensZone(lumenzone) = LumensZone(lumenzone) + LumensThisZone
 
                     End If
-                Next gintvert
+                Next lnVert
             Next aa
         End If
         TotalLumensAll = TotalLumensUp + TotalLumensDown : TotalLumens = TotalLumensAll
@@ -664,7 +664,7 @@ Partial Module Module1
         Dim inNumPoints As Integer
         Dim inNumGroups As Integer
         Dim inPoint As Integer
-        Dim gslAngleTemp() As Single
+        Dim lsnAngleTemp() As Single
         Dim snAngle As Single
         Dim snHorStart() As Single
         Dim snHorEnd() As Single
@@ -686,7 +686,7 @@ Partial Module Module1
         inNumHorAngles = 0
         '******TRANSLATE THE GRIDS INTO ACCESSIBLE ARRAYS
         'Convert the GridHorizSpacing string into groups of three usable numbers
-        Call gsbBreakup(GridHorizSpacingTemp, gslAngleTemp, inValueCount)
+        Call gsbBreakup(GridHorizSpacingTemp, lsnAngleTemp, inValueCount)
 
         ' gsbBreakup's values are read in threes, so the count must be a multiple of 3.
         inNumGroups = inValueCount / 3
@@ -696,9 +696,9 @@ Partial Module Module1
         inIndex = 0
         For i = 1 To inValueCount Step 3
             inIndex = inIndex + 1
-            snHorStart(inIndex) = gslAngleTemp(i)
-            snHorEnd(inIndex) = gslAngleTemp(i + 1)
-            snHorStep(inIndex) = gslAngleTemp(i + 2)
+            snHorStart(inIndex) = lsnAngleTemp(i)
+            snHorEnd(inIndex) = lsnAngleTemp(i + 1)
+            snHorStep(inIndex) = lsnAngleTemp(i + 2)
             ' The count assumes each step divides its range evenly, so it matches the For loop
             ' below. 2.5 is exact in binary, so these grids give whole counts.
             inNumHorAngles = inNumHorAngles + ((snHorEnd(inIndex) - snHorStart(inIndex)) / snHorStep(inIndex) + 1)
@@ -713,7 +713,7 @@ Partial Module Module1
         Next i
 
         '***********THIS IS FOR THE VERTICAL ANGLES
-        Call gsbBreakup(FirstAngleBaseAndGridTemp, gslAngleTemp, inValueCount)
+        Call gsbBreakup(FirstAngleBaseAndGridTemp, lsnAngleTemp, inValueCount)
 
         inNumGroups = inValueCount / 3
         ReDim snVertStart(inNumGroups)
@@ -722,9 +722,9 @@ Partial Module Module1
         inIndex = 0
         For i = 1 To inValueCount Step 3
             inIndex = inIndex + 1
-            snVertStart(inIndex) = gslAngleTemp(i)
-            snVertEnd(inIndex) = gslAngleTemp(i + 1)
-            snVertStep(inIndex) = gslAngleTemp(i + 2)
+            snVertStart(inIndex) = lsnAngleTemp(i)
+            snVertEnd(inIndex) = lsnAngleTemp(i + 1)
+            snVertStep(inIndex) = lsnAngleTemp(i + 2)
             inNumVertAngles = inNumVertAngles + ((snVertEnd(inIndex) - snVertStart(inIndex)) / snVertStep(inIndex) + 1)
         Next
         ReDim snVertAngles(inNumVertAngles)

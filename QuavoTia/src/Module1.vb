@@ -583,11 +583,11 @@ Partial Module Module1
     End Sub
 
     'Returns Val / Sqr(1 - Val ^ 2), the tangent of the arc sine of Val
-    Public Function gfnArcSin(ByRef Val_Renamed As Double) As Double
+    Public Function gfnArcSin(ByRef Value As Double) As Double
 
-        ' Math.Atan of this value gives the arc sine of Val_Renamed. At exactly 1 or -1 the
+        ' Math.Atan of this value gives the arc sine of Value. At exactly 1 or -1 the
         ' division by zero gives an infinity, and beyond that range the square root gives NaN.
-        gfnArcSin = Val_Renamed / System.Math.Sqrt(-Val_Renamed * Val_Renamed + 1)
+        gfnArcSin = Value / System.Math.Sqrt(-Value * Value + 1)
 
     End Function
 

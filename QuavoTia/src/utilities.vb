@@ -118,10 +118,10 @@ Partial Public Class utilities
             sngEff = sngZonalTot / sngTotalLumens
             RtnLumEfficiency = sngEff
         Else
-            ' This value goes in the RCR position of gsbCalcZonalLumens2. CalcLuminaireLumens
+            ' This value goes in the RCR position of gsbCalcZonalLumens. CalcLuminaireLumens
             ' leaves it at zero.
             sngCalcZones = 1
-            gsbCalcZonalLumens2(sngCalcZones, sngPercentUp, sngPercentDown, sngTotalPercentDown, dbDirectRatio, LampLumens, strCIEType, sngZonalTot)
+            gsbCalcZonalLumens(sngCalcZones, sngPercentUp, sngPercentDown, sngTotalPercentDown, dbDirectRatio, LampLumens, strCIEType, sngZonalTot)
             sngEff = sngPercentUp + sngPercentDown
             RtnLumEfficiency = sngEff
         End If
@@ -168,7 +168,7 @@ Partial Public Class utilities
             Dim CIEType As String
             ' sngCalcZones is never assigned here, so zero goes in the RCR position, unlike the 1
             ' that CalcLER passes.
-            gsbCalcZonalLumens2(sngCalcZones, PercentUp, PercentDown, TotalPercentDown, DirectRatio, LumensZone, CIEType, sngZonalTotal)
+            gsbCalcZonalLumens(sngCalcZones, PercentUp, PercentDown, TotalPercentDown, DirectRatio, LumensZone, CIEType, sngZonalTotal)
 
         End If
         ' Both branches only fill sngZonalTotal; the other outputs are discarded. The total is
@@ -324,7 +324,7 @@ Partial Public Class utilities
     Public Sub CalcZonalLumens(ByRef RCR As Single, ByRef PercentUp As Single, ByRef PercentDown As Single,
            ByRef TotalPercentDown As Single, ByRef DirectRatio As Double, ByRef LumensZone As Single(),
            ByRef CIEType As String, ByRef TotalLumens As Single)
-        gsbCalcZonalLumens2(RCR, PercentUp, PercentDown, TotalPercentDown, DirectRatio, LumensZone, CIEType, TotalLumens)
+        gsbCalcZonalLumens(RCR, PercentUp, PercentDown, TotalPercentDown, DirectRatio, LumensZone, CIEType, TotalLumens)
     End Sub
 
     Public Sub CalcSpcCriteria(ByRef TotalPercentDown As Single, ByRef SpcCriteriaX As Single, ByRef SpcCriteriaY As Single, ByRef SpcCriteriaDia As Single)
