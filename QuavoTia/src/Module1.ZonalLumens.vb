@@ -37,11 +37,11 @@ Partial Module Module1
             Call gsbLuminaireLocation(dbLumLocX, dbLumLocY, dbLumLocZ, 0, 0, 0, 0, 1)
             uvect1L = 0 : uvect2L = 0 : uvect3L = 0
             nsinput = 0
-            Dim mirroredin2 As Boolean
-            Dim mirroredout2 As Boolean
-            mirroredin2 = False
-            mirroredout2 = False
-            snfirstlumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+            Dim CdValSet As Boolean
+            Dim NoRounding As Boolean
+            CdValSet = False
+            NoRounding = False
+            snfirstlumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
             ' With nothing straight below there is no half value to look for.
             If snfirstlumens <= 0 Then
                 SpcCriteriaX = 0
@@ -56,12 +56,12 @@ Partial Module Module1
             ' loop's only exit. The criterion is twice that distance, e.g. a half-value point at
             ' 0.37 gives SpcCriteriaX = 0.74.
             Do
-                ' nsinput and both mirror flags are reset before every sample so each call starts
+                ' nsinput and both flags are reset before every sample so each call starts
                 ' from the same inputs.
                 nsinput = 0
-                mirroredin2 = False
-                mirroredout2 = False
-                snilumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+                CdValSet = False
+                NoRounding = False
+                snilumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
                 If snilumens * 2 <= snfirstlumens Then
                     Exit Do
                 End If
@@ -73,9 +73,9 @@ Partial Module Module1
             ' Y is stepped from 0 in the same way, with X back at 0.
             Do
                 nsinput = 0
-                mirroredin2 = False
-                mirroredout2 = False
-                snilumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+                CdValSet = False
+                NoRounding = False
+                snilumens = gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
                 If snilumens * 2 <= snfirstlumens Then
                     Exit Do
                 End If
@@ -94,27 +94,27 @@ Partial Module Module1
                 dbLumLocX = 0 : dbLumLocY = 0 : dbLumLocZ = 1
                 Call gsbLuminaireLocation(dbLumLocX, dbLumLocY, dbLumLocZ, 0, 0, 0, 0, 1)
                 nsinput = 0
-                mirroredin2 = False
-                mirroredout2 = False
-                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+                CdValSet = False
+                NoRounding = False
+                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
                 dbLumLocX = snDiameter : dbLumLocY = 0 : dbLumLocZ = 1
                 Call gsbLuminaireLocation(dbLumLocX, dbLumLocY, dbLumLocZ, 0, 0, 0, 0, 1)
                 nsinput = 0
-                mirroredin2 = False
-                mirroredout2 = False
-                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+                CdValSet = False
+                NoRounding = False
+                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
                 dbLumLocX = snDiameter : dbLumLocY = snDiameter : dbLumLocZ = 1
                 Call gsbLuminaireLocation(dbLumLocX, dbLumLocY, dbLumLocZ, 0, 0, 0, 0, 1)
                 nsinput = 0
-                mirroredin2 = False
-                mirroredout2 = False
-                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+                CdValSet = False
+                NoRounding = False
+                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
                 dbLumLocX = 0 : dbLumLocY = snDiameter : dbLumLocZ = 1
                 Call gsbLuminaireLocation(dbLumLocX, dbLumLocY, dbLumLocZ, 0, 0, 0, 0, 1)
                 nsinput = 0
-                mirroredin2 = False
-                mirroredout2 = False
-                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, mirroredin2, mirroredout2)
+                CdValSet = False
+                NoRounding = False
+                snilumens = snilumens + gfnCalcPtxPt(uvect1L, uvect2L, uvect3L, 0, 0, nsinput, CdValSet, NoRounding)
                 If snilumens <= snfirstlumens Then
                     Exit Do
                 End If

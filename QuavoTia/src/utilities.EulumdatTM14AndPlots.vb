@@ -45,7 +45,7 @@ Partial Public Class utilities
         Dim fileType As String
         Dim TestType As Short
         Dim NumDec As Short
-        Dim DummyThing As Single
+        Dim FieldValue As Single
         Dim VertAng1 As Integer
         Dim MaxCandela1 As Double
         Dim InclCdlGT0 As Boolean
@@ -157,33 +157,33 @@ Partial Public Class utilities
             '  The "effective length, width, and height"(rows 14, 15, & 16)
             ' have the unusual feature that both length and width (a & b) 
             '  cannot be given for rectangular sources (b = -a).
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             ' Divides millimetres by 1000 to get metres, e.g. 600 becomes 0.6. LumLength, LumWidth
             ' and LumHeight are assigned again from later fields, and only those later values
             ' reach the engine.
-            LumLength = DummyThing / 1000    ' len, width, height in mm
+            LumLength = FieldValue / 1000    ' len, width, height in mm
 
-            Input(inFile, DummyThing)
-            LumWidth = DummyThing / 1000
+            Input(inFile, FieldValue)
+            LumWidth = FieldValue / 1000
 
-            Input(inFile, DummyThing)
-            LumHeight = DummyThing / 1000
+            Input(inFile, FieldValue)
+            LumHeight = FieldValue / 1000
 
             ' PCLight Descriptive fields
             ' Next three rows are total lamp flux in Lx*m^2 according to
             ' Eulumdat, but according to CIE 102-1993, they are simply
             ' "Downward luminous intensities in C0, C90, C180, and C270 planes".
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_AREALENGTH] " & DummyThing
-            LumLength = DummyThing / 1000
+            Keywords(i) = "[_EULUM_AREALENGTH] " & FieldValue
+            LumLength = FieldValue / 1000
 
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_AREAWIDTH] " & DummyThing
-            LumWidth = DummyThing / 1000
+            Keywords(i) = "[_EULUM_AREAWIDTH] " & FieldValue
+            LumWidth = FieldValue / 1000
 
             ' A zero width copies the negated length into both fields, e.g. length 0.3 gives width
             ' -0.3 and length -0.3.
@@ -192,56 +192,56 @@ Partial Public Class utilities
                 LumLength = -LumLength
             End If
 
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_C0_LUM] " & DummyThing
-            LumHeight = DummyThing / 1000
+            Keywords(i) = "[_EULUM_C0_LUM] " & FieldValue
+            LumHeight = FieldValue / 1000
 
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_C90_LUM] " & DummyThing
+            Keywords(i) = "[_EULUM_C90_LUM] " & FieldValue
 
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_C180_LUM] " & DummyThing
+            Keywords(i) = "[_EULUM_C180_LUM] " & FieldValue
 
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_C270_LUM] " & DummyThing
+            Keywords(i) = "[_EULUM_C270_LUM] " & FieldValue
 
             ' CIE 102 1993: "total luminous flux"
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_DOWN_FLUX] " & DummyThing
+            Keywords(i) = "[_EULUM_DOWN_FLUX] " & FieldValue
 
             ' CIE 102 1993: Luminous efficacy in lumens/watt
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_EFFICIENCY] " & DummyThing
+            Keywords(i) = "[_EULUM_EFFICIENCY] " & FieldValue
 
             ' CIE file Luminous Efficiency Factor. PCLight Conversion Factor
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
 
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_CONV] " & DummyThing
+            Keywords(i) = "[_EULUM_CONV] " & FieldValue
 
             ' The conversion factor becomes the candela multiplier. A zero value is replaced by 1
             ' further down.
-            Multiplier = DummyThing
+            Multiplier = FieldValue
 
             '  tilt of lamp/reflector during measurement as per CIE 
             ' "single value giving tilt of source when measured"
-            Input(inFile, DummyThing)
+            Input(inFile, FieldValue)
             i = i + 1
             ReDim Preserve Keywords(i)
-            Keywords(i) = "[_EULUM_TILT] " & DummyThing
+            Keywords(i) = "[_EULUM_TILT] " & FieldValue
 
             ' Number of lamp sets (row 25). 
             ' Eulumdat says lamp sets; CIE says just lamps.
@@ -266,20 +266,20 @@ Partial Public Class utilities
                                  "_TYPE] " & fileType
 
                 ' Luminous flux of lamp (lumens)
-                Input(inFile, DummyThing)
+                Input(inFile, FieldValue)
                 i = i + 1
                 ReDim Preserve Keywords(i)
                 Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
-                                 "_FLUX] " & DummyThing
+                                 "_FLUX] " & FieldValue
                 ' Only the first lamp set feeds the outputs. A negative count keeps the flux as a
                 ' per-luminaire value. Otherwise it is split per lamp, e.g. 5000 lm over 2 lamps
                 ' gives 2500. A count of 0 gives an infinite or NaN result, because Single
                 ' division does not throw.
                 If ixCnt = 1 Then
                     If NumberLamps < 0 Then
-                        LumensPerLamp = DummyThing
+                        LumensPerLamp = FieldValue
                     Else    ' no negative flux tricks
-                        LumensPerLamp = DummyThing / NumberLamps
+                        LumensPerLamp = FieldValue / NumberLamps
                     End If
                 End If
 
@@ -302,12 +302,12 @@ Partial Public Class utilities
                 ' Eulumdat says wattage power consumption for all lamps in 
                 ' set in watts; CIE says this is just the power consumption 
                 ' of a single lamp.
-                Input(inFile, DummyThing)
+                Input(inFile, FieldValue)
                 i = i + 1
                 ReDim Preserve Keywords(i)
                 Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
-                                 "_WATTS] " & DummyThing
-                If ixCnt = 1 Then Watts = DummyThing
+                                 "_WATTS] " & FieldValue
+                If ixCnt = 1 Then Watts = FieldValue
             Next
 
             ' Tilt does not fit here but belongs in type B photometry 
@@ -319,12 +319,12 @@ Partial Public Class utilities
             ' Loop through light distribution flux depreciation factors DR1 
             ' through DR10.
             For ixCnt = 0 To 9
-                Input(inFile, DummyThing)
+                Input(inFile, FieldValue)
                 'DR(0) not used or saved in Lightscape yet.
                 i = i + 1
                 ReDim Preserve Keywords(i)
                 Keywords(i) = "[_EULUM_DR_" & CStr(ixCnt) & _
-                                 "] " & CStr(DummyThing)
+                                 "] " & CStr(FieldValue)
             Next
 
             '*********************************************************

@@ -330,14 +330,14 @@ ExitInputPhotoFile:
         ' it is assumed that the current photometric data is orientated at the 0, 0, 0 position,
         ' i.e., Tilt = 0, Roll = 0 and Spin = 0.
         Dim I As Short
-        Dim NumberCandelaArrayPoints As Short, RtnUplightLumenPercent As Single
+        Dim NumberCandelaArrayPoints As Short, LumOrientAdder As Single
         Dim BeamLowAngle As Single
         Dim RtnFLLumens As Single, RtnFHLumens As Single
         Dim RtnBLLumens As Single, RtnBHLumens As Single
         Dim defHorAngles() As Single
         Dim VertAngles() As Single
-        Dim defVertAngles() As Single, tmpPhoto As String
-        Dim tiltAngle As String
+        Dim defVertAngles() As Single, LatConvert As String
+        Dim VertConvert As String
         Dim ZoneAngleWidth As Single
 
         ' make sure type C file has horizontal angles if Tilt <> 0
@@ -348,12 +348,12 @@ ExitInputPhotoFile:
             BeamLowAngle = 0
             ' The orientation is applied through gsbConvertPhotoFile in every case except type 1
             ' data with Tilt, Roll and Spin all 0.
-            Dim locz As Short, rollType As Short = 0
-            gsbInitPTxPt(locz, rollType, BeamLowAngle)
-            tmpPhoto = "0, 360, 5"
-            tiltAngle = "0, 180, 5"
-            rollType = 0
-            gsbConvertPhotoFile(tmpPhoto, tiltAngle, rollType, RtnUplightLumenPercent, Tilt, Roll, Spin)
+            Dim DisplayUnits As Short, NumericUnits As Short = 0
+            gsbInitPTxPt(DisplayUnits, NumericUnits, BeamLowAngle)
+            LatConvert = "0, 360, 5"
+            VertConvert = "0, 180, 5"
+            NumericUnits = 0
+            gsbConvertPhotoFile(LatConvert, VertConvert, NumericUnits, LumOrientAdder, Tilt, Roll, Spin)
         End If
         ' defVertAngles(1..20) runs 0.25, 0.50 ... 5.00 in 0.25 steps, while defHorAngles and
         ' VertAngles stay all zero.

@@ -1311,7 +1311,7 @@ Partial Public Class utilities
     ''' Dim rtn As Boolean
     ''' 
     ''' Sub PhotoIn()
-    '''    Dim utils As New QuavoTia.utilites
+    '''    Dim utils As New QuavoTia.utilities
     '''
     ''' Dim PhotoFileName As String
     '''     PhotoFileName = CommonPath & "data\" & frmMain.lstFixtype.List(frmMain.lstFixtype.ListIndex) & ".ies"
