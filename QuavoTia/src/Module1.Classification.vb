@@ -17,10 +17,10 @@ Partial Module Module1
         Dim TempAngV1 As Single
         ' Example: LongL 20 with DistCutoff 20 gives 45 degrees. Atan returns -90 to 90, so a
         ' negative ratio is moved into 90 to 180.
-        TempAngV1 = System.Math.Atan(CDbl(LongL / DistCutoff)) * agiDegrees
+        TempAngV1 = System.Math.Atan(LongL / DistCutoff) * agiDegrees
         If TempAngV1 < 0 Then TempAngV1 = 180 + TempAngV1
         Dim TempAngV2 As Single
-        TempAngV2 = System.Math.Atan(CDbl(LongH / DistCutoff)) * agiDegrees
+        TempAngV2 = System.Math.Atan(LongH / DistCutoff) * agiDegrees
         If TempAngV2 < 0 Then TempAngV2 = 180 + TempAngV2
         If AsyChk Then
             ' Mirrors both angles, e.g. 45 becomes 315. The swap below then puts the smaller angle
@@ -55,7 +55,7 @@ Partial Module Module1
                     Next i2
                     ' Vertical angle checked in this plane. Example: DistCutoff 2 at horizontal 0
                     ' gives atan(2) = 63.43 degrees.
-                    snInterpVerts = System.Math.Atan(CDbl(DistCutoff / System.Math.Cos(gsnHorAngles(i1) * agiRadians))) * agiDegrees
+                    snInterpVerts = System.Math.Atan(DistCutoff / System.Math.Cos(gsnHorAngles(i1) * agiRadians)) * agiDegrees
                     For J1 As Integer = 1 To (ginNumberofVertAngles)
                         'J1 = Vert Angle Position
                         If gsnVertAngles(J1) <= 90 Then
@@ -96,7 +96,7 @@ Partial Module Module1
                         gsbInterpolateOverloadDS(db1, sn1, db2, sn2, CandelaToFind, sn4)
                         snTempCandela(i2) = CandelaToFind
                     Next i2
-                    snInterpVerts = System.Math.Atan(CDbl(DistCutoff / System.Math.Cos(iA * agiRadians))) * agiDegrees
+                    snInterpVerts = System.Math.Atan(DistCutoff / System.Math.Cos(iA * agiRadians)) * agiDegrees
                     For i3 As Integer = 1 To (ginNumberofVertAngles)
                         If gsnVertAngles(i3) <= 90 Then
                             If gsnVertAngles(i3) >= snInterpVerts And gsnVertAngles(i3 - 1) <= snInterpVerts Then

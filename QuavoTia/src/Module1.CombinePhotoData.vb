@@ -98,7 +98,7 @@ Partial Module Module1
         gsbBreakup(LatConvert, temparray, ArraySize)
         ' The breakup result holds start, end, increment triples starting at index 1, so its count
         ' divided by 3 is the number of ranges.
-        TempInt = CInt(ArraySize / 3)
+        TempInt = ArraySize / 3
         ReDim HorAngles(TempInt)
         ReDim HorEnd(TempInt)
         ReDim HorIncrement(TempInt)
@@ -112,7 +112,7 @@ Partial Module Module1
             HorIncrement(IndexLoc) = temparray(C + 2)
             ' Count total angles sum for total array sizing need: whole increments only, as
             ' the loop below makes them, so 0 to 10 by 4 counts 0, 4 and 8.
-            TotalHorAngles = CInt(TotalHorAngles + Int(gfnRoundSysResOverloadS((HorEnd(IndexLoc) - HorAngles(IndexLoc)) / HorIncrement(IndexLoc))) + 1)
+            TotalHorAngles = TotalHorAngles + Int(gfnRoundSysResOverloadS((HorEnd(IndexLoc) - HorAngles(IndexLoc)) / HorIncrement(IndexLoc))) + 1
         Next
         ' Now add in all the angles for calculation of angles
         ReDim HorActualEnd(TotalHorAngles)
@@ -133,7 +133,7 @@ Partial Module Module1
 
         ' Now get Vertical angles
         gsbBreakup(VertConvert, temparray, ArraySize)
-        TempInt = CInt(ArraySize / 3)
+        TempInt = ArraySize / 3
         ReDim VerAngles(TempInt)
         ReDim VertEnd(TempInt)
         ReDim VertIncrement(TempInt)
@@ -145,7 +145,7 @@ Partial Module Module1
             VertEnd(IndexLoc) = temparray(C + 1)
             VertIncrement(IndexLoc) = temparray(C + 2)
             ' Count total angles sum for total array sizing need
-            TotalVertAngles = CInt(TotalVertAngles + Int(gfnRoundSysResOverloadS((VertEnd(IndexLoc) - VerAngles(IndexLoc)) / VertIncrement(IndexLoc))) + 1)
+            TotalVertAngles = TotalVertAngles + Int(gfnRoundSysResOverloadS((VertEnd(IndexLoc) - VerAngles(IndexLoc)) / VertIncrement(IndexLoc))) + 1
         Next
         ReDim VertActualEnd(TotalVertAngles)
 
@@ -193,8 +193,8 @@ Partial Module Module1
                     ElseIf GRadians = -90 Then
                         GRadians = -89.99
                     End If
-                    TestRad = CSng(TestRad * agiRadians)
-                    GRadians = CSng(GRadians * agiRadians)
+                    TestRad = TestRad * agiRadians
+                    GRadians = GRadians * agiRadians
 
                     X(NewAngleLoc) = Tan(TestRad) * TestDistance
                     ' The lateral offset is scaled by 1 / Cos of the vertical angle, which is also
@@ -207,20 +207,20 @@ Partial Module Module1
                     ' twice TestDistance above horizontal with X and Y reversed.
                     Select Case TestRad
                         Case 90
-                            GRadians = CSng(GRadians * agiRadians)
+                            GRadians = GRadians * agiRadians
                             X(NewAngleLoc) = Cos(GRadians) * TestDistance
                             Y(NewAngleLoc) = Sin(GRadians) * TestDistance
                             Z(NewAngleLoc) = TestDistance
                         Case Is > 90
-                            TestRad = CSng(TestRad * agiRadians)
-                            GRadians = CSng(GRadians * agiRadians)
+                            TestRad = TestRad * agiRadians
+                            GRadians = GRadians * agiRadians
                             ' Adjust coordinates because above horizontal = - and to the reverse direction
                             X(NewAngleLoc) = -(Cos(GRadians) * Tan(TestRad) * TestDistance)
                             Y(NewAngleLoc) = -(Sin(GRadians) * Tan(TestRad) * TestDistance)
                             Z(NewAngleLoc) = TestDistance * 2
                         Case Else
-                            TestRad = CSng(TestRad * agiRadians)
-                            GRadians = CSng(GRadians * agiRadians)
+                            TestRad = TestRad * agiRadians
+                            GRadians = GRadians * agiRadians
                             X(NewAngleLoc) = Cos(GRadians) * Tan(TestRad) * TestDistance
                             Y(NewAngleLoc) = Sin(GRadians) * Tan(TestRad) * TestDistance
 
@@ -284,8 +284,8 @@ Partial Module Module1
         Next
 
         ' Need to redimension arrays for more angles
-        ginNumberofVertAngles = CShort(TotalVertAngles)
-        ginNumberofHorAngles = CShort(TotalHorAngles)
+        ginNumberofVertAngles = TotalVertAngles
+        ginNumberofHorAngles = TotalHorAngles
 
         ' A ConvertType other than 0 or 1 leaves ginPhotoType unchanged.
         Select Case ConvertType

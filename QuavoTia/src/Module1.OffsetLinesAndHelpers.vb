@@ -659,8 +659,8 @@ Partial Module Module1
         Dim I As Integer
 
         If Value <> 0 Then
-            I = CInt(Math.Pow(10, NumberDecimals))
-            gfnRoundOverloadS = CSng(Int((Value + 0.00001) * I + 0.5) / I)
+            I = Math.Pow(10, NumberDecimals)
+            gfnRoundOverloadS = Int((Value + 0.00001) * I + 0.5) / I
         Else
             gfnRoundOverloadS = 0
         End If
@@ -683,7 +683,7 @@ Partial Module Module1
 
         If Value <> 0 Then
             ' NumberDecimals must be 0 to 9, because 10^10 overflows CInt.
-            I = CInt(Math.Pow(10, NumberDecimals))
+            I = Math.Pow(10, NumberDecimals)
             gfnRoundOverloadD = Int((Value + 0.00001) * I + 0.5) / I
         Else
             gfnRoundOverloadD = 0

@@ -120,7 +120,7 @@ Partial Module Module1
 
         ' Each range arrives as a triple of start, end and step.
         gsbBreakup(LatConvert, nStepX0, NumbCntX)
-        NStepY0 = CInt(NumbCntX / 3) '3 positions for each point
+        NStepY0 = NumbCntX / 3 '3 positions for each point
 
 
         ReDim nUnExpX(NStepY0)
@@ -137,7 +137,7 @@ Partial Module Module1
             ' The generating loop below must produce the same count, so end - start should be a
             ' whole number of steps. A range that starts where the previous one ended repeats that
             ' angle: 0 to 90 and 90 to 180 by 10 give 20 entries with 90 twice.
-            NumberHorSteps = CInt(NumberHorSteps + ((nExpX(I) - nUnExpX(I)) / nStepX(I) + 1))
+            NumberHorSteps = NumberHorSteps + ((nExpX(I) - nUnExpX(I)) / nStepX(I) + 1)
         Next j
 
         ReDim nHorAngles(NumberHorSteps)
@@ -168,7 +168,7 @@ Partial Module Module1
 
         '------- Manipulate angle terms.  Create array of values
         gsbBreakup(VertConvert, nStepX0, NumbCntX)
-        NStepY0 = CInt(NumbCntX / 3) '3 positions for each point
+        NStepY0 = NumbCntX / 3 '3 positions for each point
 
         ReDim nUnExpY(NStepY0)
         ReDim nExpY(NStepY0)
@@ -179,7 +179,7 @@ Partial Module Module1
             nUnExpY(I) = nStepX0(j)
             nExpY(I) = nStepX0(j + 1)
             nStepY(I) = nStepX0(j + 2)
-            NumberVerSteps = CInt(NumberVerSteps + ((nExpY(I) - nUnExpY(I)) / nStepY(I) + 1))
+            NumberVerSteps = NumberVerSteps + ((nExpY(I) - nUnExpY(I)) / nStepY(I) + 1)
 
 
         Next j

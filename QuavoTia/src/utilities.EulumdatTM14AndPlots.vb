@@ -253,8 +253,8 @@ Partial Public Class utilities
                 Input(inFile, LampsPerLum) ' not used or saved in Lightscape yet.
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
-                                 "_NUM] " & CStr(LampsPerLum)
+                Keywords(i) = "[_EULUM_LAMP_" & ixCnt & _
+                                 "_NUM] " & LampsPerLum
                 If ixCnt = 1 Then NumberLamps = LampsPerLum
 
                 ' ASCII alphanumeric label of lamp type. 
@@ -262,14 +262,14 @@ Partial Public Class utilities
                 fileType = LineInput(inFile)
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
+                Keywords(i) = "[_EULUM_LAMP_" & ixCnt & _
                                  "_TYPE] " & fileType
 
                 ' Luminous flux of lamp (lumens)
                 Input(inFile, FieldValue)
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
+                Keywords(i) = "[_EULUM_LAMP_" & ixCnt & _
                                  "_FLUX] " & FieldValue
                 ' Only the first lamp set feeds the outputs. A negative count keeps the flux as a
                 ' per-luminaire value. Otherwise it is split per lamp, e.g. 5000 lm over 2 lamps
@@ -288,7 +288,7 @@ Partial Public Class utilities
                 fileType = LineInput(inFile)
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
+                Keywords(i) = "[_EULUM_LAMP_" & ixCnt & _
                                  "_COLOR] " & fileType
 
                 ' CRG = color rendering group
@@ -296,7 +296,7 @@ Partial Public Class utilities
                 fileType = LineInput(inFile)
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
+                Keywords(i) = "[_EULUM_LAMP_" & ixCnt & _
                                  "_CRG] " & fileType
 
                 ' Eulumdat says wattage power consumption for all lamps in 
@@ -305,7 +305,7 @@ Partial Public Class utilities
                 Input(inFile, FieldValue)
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_LAMP_" & CStr(ixCnt) & _
+                Keywords(i) = "[_EULUM_LAMP_" & ixCnt & _
                                  "_WATTS] " & FieldValue
                 If ixCnt = 1 Then Watts = FieldValue
             Next
@@ -323,8 +323,8 @@ Partial Public Class utilities
                 'DR(0) not used or saved in Lightscape yet.
                 i = i + 1
                 ReDim Preserve Keywords(i)
-                Keywords(i) = "[_EULUM_DR_" & CStr(ixCnt) & _
-                                 "] " & CStr(FieldValue)
+                Keywords(i) = "[_EULUM_DR_" & ixCnt & _
+                                 "] " & FieldValue
             Next
 
             '*********************************************************
@@ -840,7 +840,7 @@ ErrorHandler:
 
         'amount of the increment value added to 0 and Max CD for
         'number and labeling lines
-        ValIncr = CSng(MaxCD / n / 4)
+        ValIncr = MaxCD / n / 4
 
         ' Leftmost point on x axis. One radius length left from
         ' origin at (0,0)
@@ -940,7 +940,7 @@ ErrorHandler:
                 X1 = 0
                 ' Y1 still holds the height of the line just drawn, so each label sits on its
                 ' line. Labels show whole candela: 0, 400, 800, 1200, 1600.
-                Call gsbAddPlotLabel(LabelColor, LabelFontFlag, PlotLabelX, PlotLabelY, PlotLabel, PlotLabelColor, PlotLabelFontFlag, X1, Y1, CStr(gfnRoundOverloadD(MaxCD * ((i1 - 1) / 4), 0)))
+                Call gsbAddPlotLabel(LabelColor, LabelFontFlag, PlotLabelX, PlotLabelY, PlotLabel, PlotLabelColor, PlotLabelFontFlag, X1, Y1, gfnRoundOverloadD(MaxCD * ((i1 - 1) / 4), 0))
             End If
 
         Next i1
@@ -967,7 +967,7 @@ ErrorHandler:
                     X1 = DgrIncr * xValPlot
                 End If
                 Y1 = (yo1Plot + ValIncr) * yValPlot
-                Call gsbAddPlotLabel(LabelColor, LabelFontFlag, PlotLabelX, PlotLabelY, PlotLabel, PlotLabelColor, PlotLabelFontFlag, X1, Y1, CStr(DgrIncr))
+                Call gsbAddPlotLabel(LabelColor, LabelFontFlag, PlotLabelX, PlotLabelY, PlotLabel, PlotLabelColor, PlotLabelFontFlag, X1, Y1, DgrIncr)
 NextLblPos:
                 DgrIncr = DgrIncr + DgrStep
             Next i1

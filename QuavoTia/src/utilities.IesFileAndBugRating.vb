@@ -31,7 +31,7 @@ Partial Public Class utilities
 
         Try
             ' open the photometric file
-            FileNum = CShort(FreeFile())
+            FileNum = FreeFile()
             FileOpen(FileNum, FileName, OpenMode.Input)
 
             ' read the keywords, if any, and load them into an array (starting at Keywords(1) ... Keywords(NumKeywords)
@@ -41,7 +41,7 @@ Partial Public Class utilities
                 TempStr = LineInput(FileNum)
                 ' Max holds the 1-based position of "]", or 0 when the line has none. A line
                 ' without it that does not start with TILT= is stored whole.
-                Max = CShort(InStr(TempStr, "]"))
+                Max = InStr(TempStr, "]")
                 If Max > 0 Then
                     keywordString = Trim(Mid(TempStr, Max + 1, 255))
                     keywordString = gfnRemoveChr(keywordString, "|", "", "")
@@ -78,7 +78,7 @@ Partial Public Class utilities
             If TiltInclude Then
                 ' input the Tilt angle data
                 Input(FileNum, TempVar)
-                LampGeo = CShort(CInt(TempVar))
+                LampGeo = CInt(TempVar)
                 Input(FileNum, TempVar)
                 TiltNumPts = CType(TempVar, Integer)
                 ' Tilt arrays are one-based, and the file gives all angles first and then all
@@ -181,7 +181,7 @@ Partial Public Class utilities
             If PhotoType = 1 Then
                 ' determine which angle is nadir for a type C photometric file
                 If VertAngles(1) = 90 Then
-                    Max = CShort(NumV)
+                    Max = NumV
                 Else
                     Max = 1
                 End If
@@ -400,7 +400,7 @@ ExitInputPhotoFile:
             ' call.
             If LCSRating.RatingDesc = "" Then
                 ' then need to read the rating zone keywords with their rating levels
-                fileNum = CShort(FreeFile())
+                fileNum = FreeFile()
                 FileOpen(fileNum, LCSFilename, OpenMode.Input)
                 ' first input the BUG Zones and ratings for uplight, glare, back light
                 LCSRating.RatingSysVer = LineInput(fileNum)
@@ -419,13 +419,13 @@ ExitInputPhotoFile:
                     ' listed by LCS zone, with one limit per rating level.
                     ReDim LCSRating.LCSRatingZones(I2).RatingID(TotalQuadrant)
 
-                    LCSRating.LCSRatingZones(I2).NumberRatings = CShort(TotalQuadrant)
+                    LCSRating.LCSRatingZones(I2).NumberRatings = TotalQuadrant
                     For J2 = 1 To TotalQuadrant
                         Input(fileNum, LCSRating.LCSRatingZones(I2).RatingID(J2))
                     Next
                     Input(fileNum, ConverstionRanges)
                     ReDim LCSRating.LCSRatingZones(I2).LCSZoneID(ConverstionRanges)
-                    LCSRating.LCSRatingZones(I2).NumberLCSZones = CShort(ConverstionRanges)
+                    LCSRating.LCSRatingZones(I2).NumberLCSZones = ConverstionRanges
                     For J2 = 1 To ConverstionRanges
                         Input(fileNum, LCSRating.LCSRatingZones(I2).LCSZoneID(J2))
                     Next
@@ -515,11 +515,11 @@ ExitInputPhotoFile:
                 If I = 1 Then
                     ' Only the last character of the rating ID is converted, e.g. "B2" gives 2;
                     ' Val gives 0 for a non-digit.
-                    BValue = CShort(Val(Right(LCSRating.LCSRatingZones(I).RatingID(highestRatingNum), 1)))
+                    BValue = Val(Right(LCSRating.LCSRatingZones(I).RatingID(highestRatingNum), 1))
                 ElseIf I = 2 Then
-                    UValue = CShort(Val(Right(LCSRating.LCSRatingZones(I).RatingID(highestRatingNum), 1)))
+                    UValue = Val(Right(LCSRating.LCSRatingZones(I).RatingID(highestRatingNum), 1))
                 Else
-                    GValue = CShort(Val(Right(LCSRating.LCSRatingZones(I).RatingID(highestRatingNum), 1)))
+                    GValue = Val(Right(LCSRating.LCSRatingZones(I).RatingID(highestRatingNum), 1))
                 End If
             Next
             CalcBUGRating = True

@@ -481,7 +481,7 @@ Partial Public Class utilities
 
         ' Determine ring width and maximum radius.
         RingWidth = Xmax / NumberPolarRings / 2.0
-        PolarRadius = RingWidth * CSng(NumberPolarRings)
+        PolarRadius = RingWidth * NumberPolarRings
 
         'Draw axes.
         If InclBorder = True Then 'plot the border of the plot
@@ -547,8 +547,8 @@ Partial Public Class utilities
             ' overwriting whatever the spoke loop left there, and the 360 step closes the circle.
             Do While Angle3 <= 360
                 Angle = Angle3 * agiRadians
-                X2 = RingWidth * CSng(i) * Cos(Angle) + xOrigin
-                Y2 = RingWidth * CSng(i) * Sin(Angle) + yOrigin
+                X2 = RingWidth * i * Cos(Angle) + xOrigin
+                Y2 = RingWidth * i * Sin(Angle) + yOrigin
                 If Angle3 > 0 Then
                     Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, X1, Y1, X2, Y2)
                 End If
@@ -561,7 +561,7 @@ Partial Public Class utilities
             If InclLabels = True Then
                 ' Labels sit on the vertical axis at each ring's radius, one per ring.
                 X1 = xOrigin
-                Y1 = yOrigin + RingWidth * CSng(i)
+                Y1 = yOrigin + RingWidth * i
                 ' A ring's label is MaxCD scaled by i / NumberPolarRings. For example, MaxCD 2000
                 ' with 10 rings labels ring 3 as 600. Str leaves a leading space for positive
                 ' numbers, which Trim removes.
@@ -888,7 +888,7 @@ Partial Public Class utilities
                     ' is 37 points and 36 segments, and the 360 point closes the curve on the 0
                     ' point.
                     For i = 0 To 360 Step 10
-                        HorVal = CSng(i)
+                        HorVal = i
                         nCheckDeg = HorVal
                         PtCd = 0.0
                         ' In this branch the horizontal angle is passed first and the plot angle
@@ -919,7 +919,7 @@ Partial Public Class utilities
                             ' iVert, so curve 1 is labelled past 20 and curve 2 past 40, and
                             ' curves do not share a spot. If 20 * iVert is not below the largest
                             ' horizontal angle, that curve gets no label.
-                            If HorVal > 20.0 * CDbl(iVert) Then 'add a label at 40 deg
+                            If HorVal > 20.0 * iVert Then 'add a label at 40 deg
                                 If LabelColor = -1 Then
                                     TextColor = AngleColor(iVert)
                                 Else
@@ -958,7 +958,7 @@ Partial Public Class utilities
                             ChkHory1 = ChkHory2
 
                             If InclLabels = True And NextLabel = False Then
-                                If HorVal > 20.0 * CDbl(iVert) Then 'add a label at 40 deg
+                                If HorVal > 20.0 * iVert Then 'add a label at 40 deg
                                     If LabelColor = -1 Then
                                         TextColor = AngleColor(iVert)
                                     Else
@@ -1050,7 +1050,7 @@ Partial Public Class utilities
                                 ChkHory1 = ChkHory2
 
                                 If InclLabels = True And NextLabel = False Then
-                                    If HorVal > 20.0 * CDbl(iVert) Then 'add a label at 40 deg
+                                    If HorVal > 20.0 * iVert Then 'add a label at 40 deg
                                         If LabelColor = -1 Then
                                             TextColor = AngleColor(iVert)
                                         Else
@@ -1125,7 +1125,7 @@ Partial Public Class utilities
                                     ' so it lands at the mirrored position rather than at the data
                                     ' angle.
                                     If InclLabels = True And NextLabel = False Then
-                                        If HorVal > 20.0 * CDbl(iVert) Then 'add a label at 40 deg
+                                        If HorVal > 20.0 * iVert Then 'add a label at 40 deg
                                             If LabelColor = -1 Then
                                                 TextColor = AngleColor(iVert)
                                             Else
@@ -1157,7 +1157,7 @@ Partial Public Class utilities
                                         ChkHory1 = ChkHory2
 
                                         If InclLabels = True And NextLabel = False Then
-                                            If HorVal > 20.0 * CDbl(iVert) Then 'add a label at 40 deg
+                                            If HorVal > 20.0 * iVert Then 'add a label at 40 deg
                                                 If LabelColor = -1 Then
                                                     TextColor = AngleColor(iVert)
                                                 Else

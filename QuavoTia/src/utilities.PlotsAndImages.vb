@@ -28,7 +28,7 @@ Partial Public Class utilities
         ' BigDelta lifts every curve by MaxCD/16 so that zero candela sits above the bottom edge.
         ' With MaxCD 1600 and PlotSize 500, BigDelta is 100 and YVal1 is 500/1700, so zero plots
         ' at about 29 and the peak at exactly 500.
-        BigDelta = CSng(MaxCD / MaxPlotSize / 4)
+        BigDelta = MaxCD / MaxPlotSize / 4
         XDelta = -PlotSize / 2
         YDelta = PlotSize / 2
         XPrev = 0
@@ -53,7 +53,7 @@ Partial Public Class utilities
                 ' by 1. Index 0 is never visited, and index 1 is plotted once, with a positive
                 ' angle.
                 If Angle = -1 Then Angle = 1
-                AngleIndex = CShort(Math.Abs(Angle))
+                AngleIndex = Math.Abs(Angle)
                 Angle1 = gsnHorAngles(AngleIndex)
                 If Angle < 0 Then Angle1 = -Angle1
                 LblAngle = Angle1
@@ -61,7 +61,7 @@ Partial Public Class utilities
                 ' The candela for the pair is read back from TempCD.
                 Call gsbGetCDValue(Angle1, Angle2, TempCD)
                 ZeroX = LblAngle               'save the raw angle
-                ZeroY = CSng(TempCD)       'save the raw Y value
+                ZeroY = TempCD       'save the raw Y value
                 Bal1 = ZeroX * XVal1        'adjust the raw angle for plot size
                 Bal2 = (ZeroY + BigDelta) * YVal1 'ADJ RAW CD FOR PLOT SIZE
                 ' The first point only seeds XPrev and YPrev. Each later point draws a segment
@@ -101,7 +101,7 @@ Partial Public Class utilities
                 ZeroX = Angle2              'raw angle
                 LblAngle = Angle2
                 Call gsbGetCDValue(Angle1, Angle2, TempCD)
-                ZeroY = CSng(TempCD)
+                ZeroY = TempCD
                 Bal1 = ZeroX * XVal1        'ADJ RAW ANGLE FOR PLOT SIZ
                 Bal2 = (ZeroY + BigDelta) * YVal1 'ADJ RAW CD FOR PLOT SIZE
                 If Angle > StartAngle Then
@@ -204,72 +204,72 @@ Partial Public Class utilities
 
         'build angle lines first, last angle first
         Delta01 = (XEnd04 - XStart02) / 2
-        ' Each spoke starts one unit from the centre and
-        ' runs out to Delta01, the outer ring. The eight angles equal the PlotLCSData zone
-        ' boundaries 100, 260, 280, 300, 330, 30, 60 and 80 shifted by -90°. Under the same shift,
+        ' Each spoke starts one unit from the centre and runs out to Delta01, the outer ring. The
+        ' eight angles equal the PlotLCSData zone boundaries 100, 260, 280, 300, 330, 30, 60 and 80
+        ' shifted by -90°. Under the same shift,
         ' the crossing lines sit at 90, 180, 270 and 0/360.
         Angle = 10 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 170 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 190 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 210 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 240 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 300 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 330 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         Angle = 350 * agiRadians
-        YEnd01 = CSng(XStart03 + Cos(Angle))
-        XEnd01 = CSng(YStart01 + Sin(Angle))
+        YEnd01 = XStart03 + Cos(Angle)
+        XEnd01 = YStart01 + Sin(Angle)
 
-        Bal1 = CSng(XStart03 + (Cos(Angle) * Delta01))
-        Bal2 = CSng(YStart01 + (Sin(Angle) * Delta01))
+        Bal1 = XStart03 + (Cos(Angle) * Delta01)
+        Bal2 = YStart01 + (Sin(Angle) * Delta01)
         Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
 
         'now build rings
@@ -279,14 +279,14 @@ Partial Public Class utilities
             J = 0
             Do
                 Angle = J * agiRadians
-                Bal1 = CSng((BigDelta * I * Cos(Angle)) + XStart03)
-                Bal2 = CSng((BigDelta * I * Sin(Angle)) + YStart01)
+                Bal1 = (BigDelta * I * Cos(Angle)) + XStart03
+                Bal2 = (BigDelta * I * Sin(Angle)) + YStart01
                 If J > 0 Then
                     Call gsbAddPlotLine(LineColor, PlotX1, PlotY1, PlotX2, PlotY2, PlotColor, YEnd01, XEnd01, Bal1, Bal2)
                 End If
                 YEnd01 = Bal1
                 XEnd01 = Bal2
-                J = J + CShort(10)
+                J = J + 10
             Loop Until J > 360
         Next I
 
@@ -294,7 +294,7 @@ Partial Public Class utilities
             For I = 1 To NumberPolarRings
                 YEnd01 = XStart03
                 XEnd01 = YStart01 + (BigDelta * I)
-                LblStr = CStr(gfnRoundOverloadS(CSng(MaxLCSValue * (I / NumberPolarRings)), 0))
+                LblStr = gfnRoundOverloadS(MaxLCSValue * (I / NumberPolarRings), 0)
                 If LCSDataType <> 0 Then LblStr = LblStr & "%"
                 Call gsbAddPlotLabel(GraphLabelColor, GraphLabelFontFlag, PlotLabelX, PlotLabelY, PlotLabel, PlotLabelColor, PlotLabelFontFlag, YEnd01, XEnd01, LblStr)
             Next I

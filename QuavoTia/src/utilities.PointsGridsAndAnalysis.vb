@@ -116,7 +116,7 @@ Partial Public Class utilities
                         '  y - y1 = -1/m(x - yx1) or y = -1/m(x) - -1/m(y1) +  y1
                         '  set y = m(x - x1) + y1 = -1/m(x) - -1/m(y1) +  y1
 
-                        mConstant = CSng((CheckY2 - CheckY1) / (CheckX2 - CheckX1))
+                        mConstant = (CheckY2 - CheckY1) / (CheckX2 - CheckX1)
                         ' This branch is reached only when the segment spans more than Xbuffer in
                         ' X and more than Ybuffer in Y. With non-negative buffers the slope is
                         ' then finite and non-zero, so 1/mConstant below cannot divide by zero.
@@ -163,7 +163,7 @@ Partial Public Class utilities
         ' equals Transmittance. For example, grey 0.5/0.5/0.5 with Transmittance 0.8 gives a
         ' factor of 1.6 and 0.8 per channel. Nothing clamps the result: pure blue 1 at
         ' Transmittance 0.5 becomes 6.93.
-        CurLumens = 0.2125 * CSng(Red) + 0.7154 * CSng(Green) + 0.0721 * CSng(Blue)
+        CurLumens = 0.2125 * Red + 0.7154 * Green + 0.0721 * Blue
 
         If CurLumens > 0 Then
             LumConst = Transmittance / CurLumens
@@ -192,9 +192,9 @@ Partial Public Class utilities
         ' Output Red comes from the low byte and output Blue from the top byte. So the example
         ' above returns Red 0, Green about 0.50 and Blue 1. Inputs above &HFFFFFF push the top
         ' byte past 255 and Blue past 1.
-        Red = gfnRoundSysResOverloadS(CSng(BlueVal / 255.0#))
-        Green = gfnRoundSysResOverloadS(CSng(GreenVal / 255.0#))
-        Blue = gfnRoundSysResOverloadS(CSng(RedVal / 255.0#))
+        Red = gfnRoundSysResOverloadS(BlueVal / 255.0#)
+        Green = gfnRoundSysResOverloadS(GreenVal / 255.0#)
+        Blue = gfnRoundSysResOverloadS(RedVal / 255.0#)
     End Sub
 
     ''' <summary>
@@ -216,7 +216,7 @@ Partial Public Class utilities
         If lsnTilt < 90 And lsnTilt > -90 Then
             'calculate aimpts on grid with Z greater than tilt/roll
             If ldbAimZ >= ldbLumZ Then ldbAimZ = 0
-            lsnVectorLength = CSng((ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * agiRadians))
+            lsnVectorLength = (ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * agiRadians)
             lsnRadians = lsnOrient * agiRadians
             ldbAimX = gfnRoundSysResOverloadD(ldbLumX + Math.Cos(lsnRadians) * lsnVectorLength)
             ldbAimY = gfnRoundSysResOverloadD(ldbLumY + Math.Sin(lsnRadians) * lsnVectorLength)
@@ -228,7 +228,7 @@ Partial Public Class utilities
             ' aim height not above the luminaire becomes twice LumZ. For example, LumZ 10, AimZ 20
             ' and tilt 120 give (-10) × (-1.732) = 17.32 along the orient. A tilt of 180 aims
             ' straight up.
-            lsnVectorLength = CSng((ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * agiRadians))
+            lsnVectorLength = (ldbLumZ - ldbAimZ) * Math.Tan(lsnTilt * agiRadians)
             lsnRadians = lsnOrient * agiRadians
             ldbAimX = gfnRoundSysResOverloadD(ldbLumX + Math.Cos(lsnRadians) * lsnVectorLength)
             ldbAimY = gfnRoundSysResOverloadD(ldbLumY + Math.Sin(lsnRadians) * lsnVectorLength)
@@ -447,7 +447,7 @@ Partial Public Class utilities
                         End If
                     Next Col
                 Next Row
-                CVValue = gfnRoundOverloadS(CSng(Math.Sqrt(SumSquares / PtCount) / Avg), RatioDecimals)
+                CVValue = gfnRoundOverloadS(Math.Sqrt(SumSquares / PtCount) / Avg, RatioDecimals)
             Else
                 CVValue = 0
             End If
@@ -469,7 +469,7 @@ Partial Public Class utilities
             ' Left-right neighbours 10 and 5 then give 10/5 × 0.5 = 1.0.
             LrFactor = MinSpc / PtSpcLr
             TbFactor = MinSpc / PtSpcTb
-            DiagFactor = CSng(MinSpc / Math.Sqrt(PtSpcLr * PtSpcLr + PtSpcTb * PtSpcTb))
+            DiagFactor = MinSpc / Math.Sqrt(PtSpcLr * PtSpcLr + PtSpcTb * PtSpcTb)
 
             'top to bottom neighbours
             LastRow = NoRows - 1

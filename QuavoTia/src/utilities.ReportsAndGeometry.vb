@@ -63,9 +63,9 @@ Partial Public Class utilities
 		' 1 gives opacity 0, so the result is also 0.
 		If lsnMaxValue > 0 Then
 			
-			lin1 = CInt(Red * 255 / lsnMaxValue)
-			lin2 = CInt(Green * 255 / lsnMaxValue)
-			lin3 = CInt(Blue * 255 / lsnMaxValue)
+			lin1 = Red * 255 / lsnMaxValue
+			lin2 = Green * 255 / lsnMaxValue
+			lin3 = Blue * 255 / lsnMaxValue
 			
 			lsnFresnel = 0.2125 * lin1 * lsnOpa + 0.7154 * lin2 * lsnOpa + 0.0721 * lin3 * lsnOpa
 			

@@ -206,7 +206,7 @@ Partial Public Class utilities
         sngAvgSTV = sngSumAntiLog / (Rows * Cols)
         ' This is -10 * log10 of the mean antilog. VL values 10 and 20 give antilogs 0.1 and 0.01,
         ' a mean of 0.055, and about 12.6.
-        If sngAvgSTV <> 0 Then Return CSng(-10 * (Log(sngAvgSTV) / Log(10)))
+        If sngAvgSTV <> 0 Then Return -10 * (Log(sngAvgSTV) / Log(10))
         Return 0
 
     End Function
@@ -443,7 +443,7 @@ Partial Public Class utilities
             ElseIf MirY1 = MirY2 Then
                 MirorAngle = 0
             Else
-                MirorAngle = CSng(Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * agiDegrees)
+                MirorAngle = Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * agiDegrees
             End If
             ' This folds the mirror angle into 0 to 180 degrees, so each line has one angle
             ' whatever the order of its endpoints.
@@ -622,7 +622,7 @@ Partial Public Class utilities
         ElseIf MirY1 = MirY2 Then
             MirorAngle = 0
         Else
-            MirorAngle = CSng(Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * agiDegrees)
+            MirorAngle = Atan((MirY2 - MirY1) / (MirX2 - MirX1)) * agiDegrees
         End If
         If MirorAngle < 0 Then
             MirorAngle = MirorAngle + 180
