@@ -391,8 +391,8 @@ DoneCD2:
         Dim X1, Y1, Z1, X2, Y2, Z2, DifX, DifY, DifZ, PtMag As Double
         Dim IncX, IncY, IncZ As Double
         Dim PtHeading, SegHeading As Single
-        Dim VertexCoords(3), VertexHeadings(3) As Double
-        Dim VertexTilts(3) As Double
+        Dim VertexX(3), VertexY(3) As Double
+        Dim VertexZ(3) As Double
         Dim ptx10, ptx11, pty10, pty11, ptz10, ptz11 As New Double
         Dim sep As Single
         Dim TH, TV, HDAng As Double
@@ -446,19 +446,19 @@ DoneCD2:
             Z2 = LineZ2(LineIndex, 1)
 
             ' These three arrays hold the X, Y and Z of the first segment's ends.
-            VertexCoords(1) = X1 : VertexHeadings(1) = Y1 : VertexTilts(1) = Z1
-            VertexCoords(2) = X2 : VertexHeadings(2) = Y2 : VertexTilts(2) = Z2
-            VertexCoords(3) = X2 : VertexHeadings(3) = Y2 : VertexTilts(3) = Z2
+            VertexX(1) = X1 : VertexY(1) = Y1 : VertexZ(1) = Z1
+            VertexX(2) = X2 : VertexY(2) = Y2 : VertexZ(2) = Z2
+            VertexX(3) = X2 : VertexY(3) = Y2 : VertexZ(3) = Z2
 
             AvgSpacing = ArrayValue
             fPtOffs = FirstPtOffset
             HD = -1 : SpcTb = 1
             TL = True : V3Ang = False
 
-            Call gsbCalcGridCoordsCentered(VertexCoords, VertexHeadings, VertexTilts, AvgSpacing, SpcTb, TL, V3Ang, fPtOffs, HD)
+            Call gsbCalcGridCoordsCentered(VertexX, VertexY, VertexZ, AvgSpacing, SpcTb, TL, V3Ang, fPtOffs, HD)
             ' The gap from the first segment's start to the coordinates left in the three vertex
             ' arrays becomes the offset. It is written back to the caller through ByRef.
-            FirstPtOffset = Math.Sqrt(((VertexCoords(1) - X1) * (VertexCoords(1) - X1)) + ((VertexHeadings(1) - Y1) * (VertexHeadings(1) - Y1)) + ((VertexTilts(1) - Z1) * (VertexTilts(1) - Z1)))
+            FirstPtOffset = Math.Sqrt(((VertexX(1) - X1) * (VertexX(1) - X1)) + ((VertexY(1) - Y1) * (VertexY(1) - Y1)) + ((VertexZ(1) - Z1) * (VertexZ(1) - Z1)))
         Else
             AvgSpacing = ArrayValue
         End If
@@ -528,13 +528,13 @@ DoneCD2:
                     ' differenced, wrapped into (0, 360], halved and turned by 90. With 0 and 90
                     ' the difference of 90 halves to 45, giving a heading of 135.
                     If i = 1 And IsClosed Then
-                        VertexCoords(1) = LineX(LineIndex, NumSegs)
-                        VertexHeadings(1) = LineY(LineIndex, NumSegs)
-                        VertexTilts(1) = LineZ(LineIndex, NumSegs)
+                        VertexX(1) = LineX(LineIndex, NumSegs)
+                        VertexY(1) = LineY(LineIndex, NumSegs)
+                        VertexZ(1) = LineZ(LineIndex, NumSegs)
 
-                        VertexCoords(2) = LineX2(LineIndex, NumSegs)
-                        VertexHeadings(2) = LineY2(LineIndex, NumSegs)
-                        VertexTilts(2) = LineZ2(LineIndex, NumSegs)
+                        VertexX(2) = LineX2(LineIndex, NumSegs)
+                        VertexY(2) = LineY2(LineIndex, NumSegs)
+                        VertexZ(2) = LineZ2(LineIndex, NumSegs)
 
                         ' X1 and Y1 may already be shifted by the first point's offset, so the
                         ' point is compared with the line's own first vertex.
@@ -546,7 +546,7 @@ DoneCD2:
                             ' keep the forward values.
                             gsbCalcOrientTilt(X2, Y2, Z2, X1, Y1, Z1, seg0Az, seg0Daz, TheBearing, sep, TL)
                             TL = False
-                            gsbCalcOrientTilt(VertexCoords(1), VertexHeadings(1), VertexTilts(1), VertexCoords(2), VertexHeadings(2), VertexTilts(2), PtOrA, PtTiA, PtBearA, PtDistA, TL)
+                            gsbCalcOrientTilt(VertexX(1), VertexY(1), VertexZ(1), VertexX(2), VertexY(2), VertexZ(2), PtOrA, PtTiA, PtBearA, PtDistA, TL)
                             Dim theADiff As New Single
                             theADiff = PtOrA - seg0Az
 
@@ -568,19 +568,19 @@ DoneCD2:
                         y11 = LineY2(LineIndex, 1)
                         z11 = LineZ2(LineIndex, 1)
 
-                        VertexCoords(1) = x10
-                        VertexHeadings(1) = y10
-                        VertexTilts(1) = z10
+                        VertexX(1) = x10
+                        VertexY(1) = y10
+                        VertexZ(1) = z10
 
-                        VertexCoords(2) = x11
-                        VertexHeadings(2) = y11
-                        VertexTilts(2) = z11
+                        VertexX(2) = x11
+                        VertexY(2) = y11
+                        VertexZ(2) = z11
 
                         If gfnRoundSysResOverloadD(PtX(PtCt)) = gfnRoundSysResOverloadD(X2) And gfnRoundSysResOverloadD(PtY(PtCt)) = gfnRoundSysResOverloadD(Y2) Then
                             TL = False
                             gsbCalcOrientTilt(X2, Y2, Z2, X1, Y1, Z1, seg0Az, seg0Daz, TheBearing, sep, TL)
                             TL = False
-                            gsbCalcOrientTilt(VertexCoords(1), VertexHeadings(1), VertexTilts(1), VertexCoords(2), VertexHeadings(2), VertexTilts(2), PtOrA, PtTiA, PtBearA, PtDistA, TL)
+                            gsbCalcOrientTilt(VertexX(1), VertexY(1), VertexZ(1), VertexX(2), VertexY(2), VertexZ(2), PtOrA, PtTiA, PtBearA, PtDistA, TL)
                             Dim theADiff As New Single
                             theADiff = PtOrA - seg0Az
 

@@ -231,12 +231,12 @@ Partial Module Module1
                 Next i
             Next aa
         End If
-        Dim h As String
-        Dim k As String
+        Dim LatConvert As String
+        Dim VertConvert As String
         Dim lnNumVertAngles As Integer
         Dim lnNumHorAngles As Integer
-        Dim fsnLenVertAngles() As Single
-        Dim fsnLenHorAngles() As Single
+        Dim lsnNewVertAngles() As Single
+        Dim lsnNewHorAngles() As Single
         Dim dbCandelaPerLumen(,) As Double
         Dim ConvertType As Short
         ' SymmetryDivisor and ignore180 are set again here for the CU pass. A single plane or a 0-90 set
@@ -246,29 +246,29 @@ Partial Module Module1
 
             'Make sure it's an 180 plane file for results to be right
 
-            SymmetryDivisor = 1 : ignore180 = False : h = "0,180,5" : k = "0,180,5"
+            SymmetryDivisor = 1 : ignore180 = False : LatConvert = "0,180,5" : VertConvert = "0,180,5"
             ConvertType = 0
-            Call gsbConvertPhotoFileTemp(h, k, ConvertType, lnNumVertAngles, lnNumHorAngles, fsnLenVertAngles, fsnLenHorAngles, dbCandelaPerLumen)
+            Call gsbConvertPhotoFileTemp(LatConvert, VertConvert, ConvertType, lnNumVertAngles, lnNumHorAngles, lsnNewVertAngles, lsnNewHorAngles, dbCandelaPerLumen)
         ElseIf gsnHorAngles(1) = 90 Then
 
-            SymmetryDivisor = 2 : ignore180 = True : h = "0,360,5" : k = "0,180,5"
+            SymmetryDivisor = 2 : ignore180 = True : LatConvert = "0,360,5" : VertConvert = "0,180,5"
             ConvertType = 0
-            Call gsbConvertPhotoFileTemp(h, k, ConvertType, lnNumVertAngles, lnNumHorAngles, fsnLenVertAngles, fsnLenHorAngles, dbCandelaPerLumen)
+            Call gsbConvertPhotoFileTemp(LatConvert, VertConvert, ConvertType, lnNumVertAngles, lnNumHorAngles, lsnNewVertAngles, lsnNewHorAngles, dbCandelaPerLumen)
 
         Else
             ' Any other set is copied unchanged, so the CU pass reads a single layout indexed from
             ' 1.
             lnNumVertAngles = ginNumberofVertAngles
             lnNumHorAngles = ginNumberofHorAngles
-            ReDim fsnLenVertAngles(lnNumVertAngles)
-            ReDim fsnLenHorAngles(lnNumHorAngles)
+            ReDim lsnNewVertAngles(lnNumVertAngles)
+            ReDim lsnNewHorAngles(lnNumHorAngles)
             ReDim dbCandelaPerLumen(lnNumHorAngles, lnNumVertAngles)
             Dim c As Integer
             Dim R As Integer
             For c = 1 To lnNumHorAngles
-                fsnLenHorAngles(c) = gsnHorAngles(c)
+                lsnNewHorAngles(c) = gsnHorAngles(c)
                 For R = 1 To lnNumVertAngles
-                    fsnLenVertAngles(R) = gsnVertAngles(R)
+                    lsnNewVertAngles(R) = gsnVertAngles(R)
                     dbCandelaPerLumen(c, R) = gdbCandela(c, R)
 
                 Next
@@ -286,8 +286,8 @@ Partial Module Module1
         For lnLumenZone = 1 To UBound(CUIncr)
             For lnTheta = 1 To lnNumHorAngles - 1
                 For lnVert = 1 To lnNumVertAngles - 1
-                    RectDistance = Math.Abs(2 * agiPI * (Math.Cos(fsnLenVertAngles(lnVert + 1) * agiRadians) - Math.Cos(fsnLenVertAngles(lnVert) * agiRadians)))
-                    RectDistance = RectDistance / (fsnLenHorAngles(lnNumHorAngles) / (fsnLenHorAngles(lnTheta + 1) - fsnLenHorAngles(lnTheta)))
+                    RectDistance = Math.Abs(2 * agiPI * (Math.Cos(lsnNewVertAngles(lnVert + 1) * agiRadians) - Math.Cos(lsnNewVertAngles(lnVert) * agiRadians)))
+                    RectDistance = RectDistance / (lsnNewHorAngles(lnNumHorAngles) / (lsnNewHorAngles(lnTheta + 1) - lsnNewHorAngles(lnTheta)))
                     'Get the average intensity for this zone
                     AverageLum = (dbCandelaPerLumen(lnTheta, lnVert) + dbCandelaPerLumen(lnTheta, lnVert + 1) + dbCandelaPerLumen(lnTheta + 1, lnVert) + dbCandelaPerLumen(lnTheta + 1, lnVert + 1)) / 4
                     'Figure up lumens in this zone at axial spot
@@ -297,10 +297,10 @@ Partial Module Module1
                     ' 1, a mid-plane of 0 gives 45 and one of 60 gives 63.43. Abs keeps planes
                     ' between 90 and 270, where the cosine is negative, on the same scale, so 120
                     ' also gives 63.43.
-                    phiangle = Math.Abs(Math.Atan(CUIncr(lnLumenZone) / Math.Cos(((fsnLenHorAngles(lnTheta) * agiRadians) + (fsnLenHorAngles(lnTheta + 1) * agiRadians)) / 2)) * agiDegrees)
+                    phiangle = Math.Abs(Math.Atan(CUIncr(lnLumenZone) / Math.Cos(((lsnNewHorAngles(lnTheta) * agiRadians) + (lsnNewHorAngles(lnTheta + 1) * agiRadians)) / 2)) * agiDegrees)
                     If ignore180 Then
                         'Do the standard stuff
-                        If (fsnLenVertAngles(lnVert) + fsnLenVertAngles(lnVert + 1)) / 2 <= phiangle Then
+                        If (lsnNewVertAngles(lnVert) + lsnNewVertAngles(lnVert + 1)) / 2 <= phiangle Then
                             ' A zone counts for this increment when its mid vertical angle is at
                             ' or below phiangle. Results are fractions of gsnTotalLumens, which
                             ' must be non-zero.
@@ -308,14 +308,14 @@ Partial Module Module1
                             CUSS(lnLumenZone) = CUSS(lnLumenZone) + LumensThisZone / TotalLumensTest
                         End If
                     Else
-                        If fsnLenHorAngles(lnTheta + 1) <= 90 Or fsnLenHorAngles(lnTheta) >= 270 Then
+                        If lsnNewHorAngles(lnTheta + 1) <= 90 Or lsnNewHorAngles(lnTheta) >= 270 Then
                             '************SAME SIDE OF ROAD - SINGLE SIDE******************
-                            If (fsnLenVertAngles(lnVert) + fsnLenVertAngles(lnVert + 1)) / 2 <= phiangle Then
+                            If (lsnNewVertAngles(lnVert) + lsnNewVertAngles(lnVert + 1)) / 2 <= phiangle Then
                                 CUSS(lnLumenZone) = CUSS(lnLumenZone) + LumensThisZone / TotalLumensTest
                             End If
                         Else
                             '*****OPPOSITE SIDES OF THE ROAD - BOTH HALF BEAMS ARE DELIVERED***
-                            If (fsnLenVertAngles(lnVert) + fsnLenVertAngles(lnVert + 1)) / 2 <= phiangle Then
+                            If (lsnNewVertAngles(lnVert) + lsnNewVertAngles(lnVert + 1)) / 2 <= phiangle Then
                                 CUHS(lnLumenZone) = CUHS(lnLumenZone) + LumensThisZone / TotalLumensTest
                             End If
 
